@@ -247,7 +247,7 @@ BNext:
                         ausgang.Add(i)
                     End If
                 Next
-                For Each dl In sig.Dateilinks
+                For Each dl As Strecke.Signal.Frame In sig.Dateilinks
                     If searchstring.ContainsKey(If(dl.Datei.Dateiname, "")) Then
                         ' This link's columns start at breakOnIndex.
                         Dim breakOnIndex As Integer = sig.CountAnimationenBefore(dl)

@@ -13,14 +13,6 @@ Partial Public Class Form1
     End Structure
 
     Partial Public Class StellwerksListe
-        <Xml.Serialization.XmlElement("Stellwerk")> _
-        Public Stellwerke As List(Of Stellwerk)
-        <Xml.Serialization.XmlElement("BauformFeature")> _
-        Public BauformFeatures As List(Of BauformFeature)
-        <Xml.Serialization.XmlElement("NebenrotErsetzungseintrag")> _
-        Public NebenrotErsetzungsliste As List(Of Ersetzungseintrag)
-        <Xml.Serialization.XmlElement("Gr0Ersetzungseintrag")> _
-        Public Gr0Ersetzungsliste As List(Of Ersetzungseintrag)
         <Xml.Serialization.XmlAnyAttribute()> Public attrs() As Xml.XmlAttribute
         <Xml.Serialization.XmlAnyElement()> Public eles() As Xml.XmlElement
         Private Shared Serializer As Xml.Serialization.XmlSerializer = Nothing

@@ -1,7 +1,6 @@
 Imports ZusiCLIProject.FileLibrary.Zusi3
 Imports System.Xml.Serialization
 Imports System.IO
-<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
