@@ -361,8 +361,8 @@ BNext:
                                             ' Only values past this link's start move. Event 19
                                             ' records the change in the row.
                                             If ev.Wert > breakOnIndex Then
-                                                ev.Wert += steigung
                                                 Dim wert As Integer = ev.Wert
+                                                ev.Wert += steigung
                                                 ' Ereignisse is being enumerated, so additions go to
                                                 ' a copy that replaces the array once all events are
                                                 ' processed.

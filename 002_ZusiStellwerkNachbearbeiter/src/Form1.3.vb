@@ -278,7 +278,7 @@ EreignisEingefuegt:
                 svnprozess.StartInfo.RedirectStandardOutput = True
                 svnprozess.StartInfo.RedirectStandardError = True
                 svnprozess.StartInfo.FileName = "svn"
-                svnprozess.StartInfo.Arguments = "--xml status """ + avm + """"
+                svnprozess.StartInfo.Arguments = "--xml status """ + avm.Replace("\", "/") + """"
                 svnprozess.StartInfo.CreateNoWindow = True
                 Try
                     svnprozess.Start()
