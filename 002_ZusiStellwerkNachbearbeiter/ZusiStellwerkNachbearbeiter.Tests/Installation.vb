@@ -74,4 +74,14 @@ Public Class Installation
         End Try
         Return texte
     End Function
+    ''' <summary>Clicks a Form1 button that shows a form, lets it come up and returns it.</summary>
+    Public Shared Function Oeffne(Of T As Form)(handler As String) As T
+        Using form As New Form1()
+            Klicke(form, handler)
+        End Using
+        For i As Integer = 1 To 10
+            Application.DoEvents()
+        Next
+        Return Application.OpenForms.OfType(Of T)().Single()
+    End Function
 End Class

@@ -53,7 +53,7 @@ Partial Class FormIndusiDiagnose
         Me.txt2000.ScrollBars = System.Windows.Forms.ScrollBars.Both
         Me.txt2000.Size = New System.Drawing.Size(158, 63)
         Me.txt2000.TabIndex = 1
-        Me.txt2000.Text = "Hp0" & Global.Microsoft.VisualBasic.ChrW(13) & Global.Microsoft.VisualBasic.ChrW(10) & "Hp00" & Global.Microsoft.VisualBasic.ChrW(13) & Global.Microsoft.VisualBasic.ChrW(10) & "Hp0/Sh1"
+        Me.txt2000.Text = "Hp0" & Environment.NewLine & "Hp00" & Environment.NewLine & "Hp0/Sh1"
         '
         'Label2
         '
@@ -72,7 +72,7 @@ Partial Class FormIndusiDiagnose
         Me.txt1000.ScrollBars = System.Windows.Forms.ScrollBars.Both
         Me.txt1000.Size = New System.Drawing.Size(158, 63)
         Me.txt1000.TabIndex = 1
-        Me.txt1000.Text = "Vr2" & Global.Microsoft.VisualBasic.ChrW(13) & Global.Microsoft.VisualBasic.ChrW(10) & "Vr0"
+        Me.txt1000.Text = "Vr2" & Environment.NewLine & "Vr0"
         '
         'Label3
         '
