@@ -1799,6 +1799,8 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
 						if (weightI <= weightC) continue;
 						pos2 = i;
 					}
+					zc = zg.Eintraege[pos2];
+					zn = zg.Eintraege[Math.Min(pos2 + 1, zg.Eintraege.Length - 1)];
 				}
 				// A stop whose name is in no row is skipped with a warning, so one unknown station
 				// does not block the rest.
@@ -2102,14 +2104,12 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
                         // The index is made relative to the last cut because Outsource leaves the
                         // remainder with its own row numbering starting at the cut row.
                         buchB = buchB.Outsource(zuglaufIndex[buchfaktor] - lastCutIndex);
+                        lastCutIndex = zuglaufIndex[buchfaktor];
                         buchout.Add(buchB);
 
                         string[] zuglaufC1 = new string[newCutPos + 1 - prevBase];
                         Array.Copy(zuglaufParts, prevBase, zuglaufC1, 0, zuglaufC1.Length);
-                        // Length counts from newCutPos, which is right only while prevBase is 0;
-                        // with three or more numbers the copy can run past the end of
-                        // zuglaufParts.
-                        string[] zuglaufC2 = new string[zuglaufParts.Length - newCutPos - prevBase];
+                        string[] zuglaufC2 = new string[zuglaufParts.Length - newCutPos];
                         Array.Copy(zuglaufParts, newCutPos, zuglaufC2, 0, zuglaufC2.Length);
 
                         prevBase = newCutPos;
@@ -2202,7 +2202,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
             foreach (FplZeile z2 in this.Zeilen)
             {
                 z2.FplLaufweg += correction;
-                if (z2.FplLaufweg + unerheblichkeitsgrenze < lastWeg) correction += (lastWeg - z2.FplLaufweg);
+                if (z2.FplLaufweg + unerheblichkeitsgrenze < lastWeg) { correction += (lastWeg - z2.FplLaufweg); z2.FplLaufweg = lastWeg; }
                 lastWeg = z2.FplLaufweg;
             }
         }

@@ -1561,9 +1561,9 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
 
                                 if (!stysl.Contains("invisible")) currTtRows.Add(l);
                             }
-                            wrCounter = mtClealRow.Count;
-                            rCounter = currTtRows.Count;
                         }
+                        wrCounter = mtClealRow.Count;
+                        rCounter = currTtRows.Count;
 
                         currTtRows.Insert(rCounter, line); rCounter++;
                         currTtRows.AddRange(footnotes);
