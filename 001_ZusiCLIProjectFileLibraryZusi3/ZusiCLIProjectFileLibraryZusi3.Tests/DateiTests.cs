@@ -19,8 +19,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3.Tests
         [Fact]
         public void GetZusiDataDirsUndExeDirs_LesenBeideSchluesselOhneLeere()
         {
-            if (Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH") == null)
-                Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", NeuerOrdner());
+            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", NeuerOrdner());
             Registry.SetValue(@"HKEY_LOCAL_MACHINE\SOFTWARE\Zusi3", "DatenVerzeichnis", "/daten");
             Registry.SetValue(@"HKEY_LOCAL_MACHINE\SOFTWARE\Zusi3", "DatenVerzeichnisSteam", "");
             Registry.SetValue(@"HKEY_LOCAL_MACHINE\SOFTWARE\Wow6432Node\Zusi3", "DatenVerzeichnisOffiziell", "/offiziell");

@@ -13,9 +13,7 @@ Public Class Installation
     Public ReadOnly Programm As String
 
     Public Sub New()
-        If Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH") Is Nothing Then
-            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Path.GetTempPath(), "ZusiTestRegistry" & Process.GetCurrentProcess().Id))
-        End If
+        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Path.GetTempPath(), "ZusiTestRegistry" & Process.GetCurrentProcess().Id))
         Dim wurzel As String = Path.Combine(Path.GetTempPath(), "ZusiTest" & Guid.NewGuid().ToString("N"))
         Daten = Directory.CreateDirectory(Path.Combine(wurzel, "Daten")).FullName
         Programm = Directory.CreateDirectory(Path.Combine(wurzel, "Programm")).FullName
