@@ -5,10 +5,6 @@ Public Class ErsatzsignalTests
     Private ReadOnly inst As New Installation()
     Private ReadOnly aufrufe As String
 
-    Private Shared Function Modell(ParamArray animationen As String()) As String
-        Return <Zusi><Landschaft><%= From a In animationen Select <Animation AniBeschreibung=<%= a %>/> %></Landschaft></Zusi>.ToString()
-    End Function
-
     ''' <summary>A signal of frames Mast, model, Zs (Zs1, Zs7, Zs8); its second row lights Hp0 and Zs1.</summary>
     Private Shared Function Signal(stw As String, modell As String, Optional animationen As String = Nothing) As XElement
         Return <Signal Signalname="A" NameBetriebsstelle="X" Stellwerk=<%= stw %>>
@@ -24,12 +20,12 @@ Public Class ErsatzsignalTests
         aufrufe = Path.Combine(inst.Programm, "aufrufe.txt")
         File.WriteAllText(Path.Combine(inst.Programm, "Zusi3DEditor.exe"), "#!/bin/sh" & vbLf & "printf '%s\n' ""$@"" >> '" & aufrufe & "'" & vbLf)
         Process.Start("chmod", "+x " & Path.Combine(inst.Programm, "Zusi3DEditor.exe")).WaitForExit()
-        inst.Schreibe("Signals\Mast.ls3", Modell())
-        inst.Schreibe("Signals\Asig.lod.ls3", Modell("Hp0", "Hp1"))
-        inst.Schreibe("Signals\Asig-V2.lod.ls3", Modell("Hp0", "Hp1", "Gr0"))
-        inst.Schreibe("Signals\Esig.lod.ls3", Modell("Hp0", "Hp1"))
-        inst.Schreibe("Signals\Esig-V2.lod.ls3", Modell("Hp0", "Hp1", "Hp0 Nebenrot"))
-        inst.Schreibe("Signals\Zs.lod.ls3", Modell("Zs1", "Zs7", "Zs8"))
+        inst.Schreibe("Signals\Mast.ls3", Installation.Modell())
+        inst.Schreibe("Signals\Asig.lod.ls3", Installation.Modell("Hp0", "Hp1"))
+        inst.Schreibe("Signals\Asig-V2.lod.ls3", Installation.Modell("Hp0", "Hp1", "Gr0"))
+        inst.Schreibe("Signals\Esig.lod.ls3", Installation.Modell("Hp0", "Hp1"))
+        inst.Schreibe("Signals\Esig-V2.lod.ls3", Installation.Modell("Hp0", "Hp1", "Hp0 Nebenrot"))
+        inst.Schreibe("Signals\Zs.lod.ls3", Installation.Modell("Zs1", "Zs7", "Zs8"))
         inst.Schreibe("Routes\A\a.st3",
             <Zusi><Strecke>
                 <StrElement Nr="1"><InfoNormRichtung><%= Signal("Bf", "Signals\Asig.lod.ls3") %></InfoNormRichtung></StrElement>

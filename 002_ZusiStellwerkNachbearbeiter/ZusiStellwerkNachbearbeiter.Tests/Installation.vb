@@ -23,6 +23,11 @@ Public Class Installation
         Next
     End Sub
 
+    ''' <summary>A scenery or signal model with these animations.</summary>
+    Public Shared Function Modell(ParamArray animationen As String()) As String
+        Return <Zusi><Landschaft><%= From a In animationen Select <Animation AniBeschreibung=<%= a %>/> %></Landschaft></Zusi>.ToString()
+    End Function
+
     ''' <summary>Writes a file below the data folder, the path given with backslashes.</summary>
     Public Function Schreibe(relativ As String, inhalt As String) As String
         Dim ziel As String = Path.Combine(Daten, relativ.Replace("\", "/"))

@@ -11,10 +11,6 @@ Public Class SignalformularTests
         formulare.ForEach(Sub(f) f.Dispose())
     End Sub
 
-    Private Shared Function Modell(ParamArray animationen As String()) As String
-        Return <Zusi><Landschaft><%= From a In animationen Select <Animation AniBeschreibung=<%= a %>/> %></Landschaft></Zusi>.ToString()
-    End Function
-
     Private Shared Function Signal(name As String, modelle As String(), ParamArray zeilen As XElement()) As XElement
         Return <Signal NameBetriebsstelle="X" Signalname=<%= name %>>
                    <%= From m In modelle Select <SignalFrame><Datei Dateiname=<%= m %>/><p X="1"/></SignalFrame> %>
@@ -33,10 +29,10 @@ Public Class SignalformularTests
     Private Const Vsig As String = "Signals\Vsig.lod.ls3", Zusatz As String = "Signals\Zusatz.lod.ls3", Mast As String = "Signals\Mast.ls3", Kennlicht As String = "Signals\Kennlicht.ls3"
 
     Private Sub SchreibeStrecke()
-        inst.Schreibe(Mast, Modell())
-        inst.Schreibe(Vsig, Modell("Vr0", "Vr1"))
-        inst.Schreibe(Zusatz, Modell("Zs3v"))
-        inst.Schreibe(Kennlicht, Modell("Kennlicht"))
+        inst.Schreibe(Mast, Installation.Modell())
+        inst.Schreibe(Vsig, Installation.Modell("Vr0", "Vr1"))
+        inst.Schreibe(Zusatz, Installation.Modell("Zs3v"))
+        inst.Schreibe(Kennlicht, Installation.Modell("Kennlicht"))
         inst.Schreibe("Routes\A.st3",
             <Zusi><Strecke>
                 <StrElement Nr="1"><InfoNormRichtung><%= Signal("A", {Mast, Vsig, Kennlicht}, <MatrixEintrag Signalbild="3"/>, <MatrixEintrag Signalbild="13"><Ereignis Er="29" Wert="4"/></MatrixEintrag>) %></InfoNormRichtung></StrElement>
@@ -112,9 +108,9 @@ Public Class SignalformularTests
     Private Const Magnet As String = "Signals\Indusi\Magnet.ls3"
 
     Private Sub SchreibeIndusiStrecke()
-        inst.Schreibe(Magnet, Modell())
-        inst.Schreibe("Signals\Hsig.lod.ls3", Modell("Hp0", "Hp1"))
-        inst.Schreibe("Signals\Vsig.lod.ls3", Modell("Vr0", "Vr1"))
+        inst.Schreibe(Magnet, Installation.Modell())
+        inst.Schreibe("Signals\Hsig.lod.ls3", Installation.Modell("Hp0", "Hp1"))
+        inst.Schreibe("Signals\Vsig.lod.ls3", Installation.Modell("Vr0", "Vr1"))
         inst.Schreibe("Routes\A.st3",
             <Zusi><Strecke>
                 <StrElement Nr="1"><InfoNormRichtung><Ereignis Er="3001" Beschr="x"/>
