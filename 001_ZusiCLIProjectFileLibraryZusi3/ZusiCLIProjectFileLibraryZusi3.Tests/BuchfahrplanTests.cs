@@ -164,10 +164,11 @@ namespace ZusiCLIProject.FileLibrary.Zusi3.Tests
         [Fact]
         public void SplitBuchfpl_SchneidetJeZugnummerAmPassendenHalt()
         {
-            Zusi z = ZusiTests.Lies(Beispiel().Replace("Nummer=\"2001\"", "Nummer=\"2001_2002_2003\"").Replace("Gattung=\"RB\"", "Gattung=\"RB/RE\""));
+            Zusi z = ZusiTests.Lies(Beispiel().Replace("Nummer=\"2001\"", "Nummer=\"2001_2002_2003\"").Replace("Gattung=\"RB\"", "Gattung=\"RB/RE\" Grenzlast=\"1\" MindestAchsenGebremst=\"1\" Wirbelstrombremse=\"1\" LaengeLoks=\"40\""));
             Buchfahrplan.SplitBuchfpl(z);
             Assert.Equal(new[] { "RB 2001 Adorf - Bdorf: Adorf,Bdorf", "RB 2002 Bdorf - Cdorf: Bdorf,Cdorf", "RE 2003 Cdorf - Ddorf: Cdorf,Ddorf" },
                 z.Buchfahrplaene.Select(b => b.Gattung + " " + b.Nummer + " " + b.Zuglauf + ": " + string.Join(",", b.Zeilen.Select(r => r.FplName.FplNameText))));
+            Assert.All(z.Buchfahrplaene, b => Assert.Equal("Mo-Fr 1 1 1 40", b.Verkehrstage + " " + b.GrenzlastIntern + " " + b.MindestAchsenGebremstIntern + " " + b.WirbelstrombremseIntern + " " + b.LaengeLoks));
         }
 
         [Fact]

@@ -1988,6 +1988,11 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
             outs.Nummer = Nummer;
             outs.spMax = spMax;
             outs.Zuglauf = Zuglauf;
+            outs.Verkehrstage = Verkehrstage;
+            outs.Grenzlast = Grenzlast;
+            outs.MindestAchsenGebremst = MindestAchsenGebremst;
+            outs.Wirbelstrombremse = Wirbelstrombremse;
+            outs.LaengeLoks = LaengeLoks;
 
             outs.Zeilen = this.Zeilen;
             // The cut row sits in both halves: it ends the first part as a copy and starts the
