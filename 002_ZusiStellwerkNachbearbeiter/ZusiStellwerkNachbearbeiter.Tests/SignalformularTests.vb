@@ -35,7 +35,7 @@ Public Class SignalformularTests
         inst.Schreibe(Kennlicht, Installation.Modell("Kennlicht"))
         inst.Schreibe("Routes\A.st3",
             <Zusi><Strecke>
-                <StrElement Nr="1"><InfoNormRichtung><%= Signal("A", {Mast, Vsig, Kennlicht}, <MatrixEintrag Signalbild="3"/>, <MatrixEintrag Signalbild="13"><Ereignis Er="29" Wert="4"/></MatrixEintrag>) %></InfoNormRichtung></StrElement>
+                <StrElement Nr="1"><InfoNormRichtung><%= Signal("A", {Mast, Vsig, Kennlicht}, <MatrixEintrag Signalbild="3"/>, <MatrixEintrag Signalbild="2"/>, <MatrixEintrag Signalbild="13"><Ereignis Er="29" Wert="4"/></MatrixEintrag>) %></InfoNormRichtung></StrElement>
                 <StrElement Nr="2"><InfoGegenRichtung><%= Signal("B", {Vsig, Zusatz}) %></InfoGegenRichtung></StrElement>
                 <StrElement Nr="3"><InfoGegenRichtung><%= Signal("C", {Mast, Vsig, Kennlicht}, <MatrixEintrag Signalbild="9"/>) %></InfoGegenRichtung></StrElement>
             </Strecke></Zusi>.ToString())
@@ -74,7 +74,7 @@ Public Class SignalformularTests
         Installation.Klicke(f, "btnStrEl_Click")
         Assert.Equal("0001 g  //X A" & Environment.NewLine & "0003 b  //X C", f.Controls("txtStrEl").Text)
 
-        Assert.Equal({"A: Mast.ls3,Vsig.lod.ls3,Zusatz.lod.ls3,Kennlicht.ls3 3 21/29=5/19=ZusiStellwerkNachbearbeiter: SignalbildWertErhöht: 29, Beschr: , Alter Wert: 4",
+        Assert.Equal({"A: Mast.ls3,Vsig.lod.ls3,Zusatz.lod.ls3,Kennlicht.ls3 3 2 21/29=5/19=ZusiStellwerkNachbearbeiter: SignalbildWertErhöht: 29, Beschr: , Alter Wert: 4",
                       "B: Vsig.lod.ls3,Zusatz.lod.ls3 ", "C: Mast.ls3,Vsig.lod.ls3,Zusatz.lod.ls3,Kennlicht.ls3 17"}, Ersetzung())
         Assert.Equal("1", inst.Lies("Routes\A_neu.st3").SelectSingleNode("//Signal[@Signalname='A']/SignalFrame[3]/p/@X").Value)
     End Sub
@@ -82,18 +82,20 @@ Public Class SignalformularTests
     <Fact>
     Public Sub FormConditionalSigReplace_ErsetztNurDasModell()
         SchreibeStrecke()
-        Assert.Equal({"A: Mast.ls3,Zusatz.lod.ls3,Kennlicht.ls3 3 13/29=4", "B: Vsig.lod.ls3,Zusatz.lod.ls3 ", "C: Mast.ls3,Vsig.lod.ls3,Kennlicht.ls3 9"},
+        Assert.Equal({"A: Mast.ls3,Zusatz.lod.ls3,Kennlicht.ls3 3 2 13/29=4", "B: Vsig.lod.ls3,Zusatz.lod.ls3 ", "C: Mast.ls3,Vsig.lod.ls3,Kennlicht.ls3 9"},
                      Ersetzung("0001 g  //X A", ersetzen:=True, anzahl:=0))
     End Sub
 
     <Theory>
-    <InlineData(1, "2->3", "A: Mast.ls3,Zusatz.lod.ls3,Kennlicht.ls3 3 29/29=5")>
-    <InlineData(-1, Nothing, "A: Mast.ls3,Zusatz.lod.ls3,Kennlicht.ls3 3 5/29=3")>
+    <InlineData(1, "1->3", "A: Mast.ls3,Zusatz.lod.ls3,Kennlicht.ls3 11 10 21/29=5")>
+    <InlineData(0, "1->2", "A: Mast.ls3,Zusatz.lod.ls3,Kennlicht.ls3 7 6 9/29=4")>
+    <InlineData(-1, Nothing, "A: Mast.ls3,Zusatz.lod.ls3,Kennlicht.ls3 3 2 5/29=3")>
     Public Sub FormConditionalSigReplace_VerschiebtUndBelegtSpaltenUm(anzahl As Integer, werte As String, erwartet As String)
         SchreibeStrecke()
         Dim signale = Ersetzung("0001 g  //X A", ersetzen:=True, anzahl:=anzahl, werte:=werte)
         Assert.StartsWith(erwartet, signale(0))
         Assert.EndsWith("Alter Wert: 4", signale(0))
+        Assert.Equal("", CType(inst.Lies("Routes\A_neu.st3").SelectSingleNode("//Signal[@Signalname='A']/SignalFrame[2]"), XmlElement).GetAttribute("Animationen"))
     End Sub
 
     <Fact>

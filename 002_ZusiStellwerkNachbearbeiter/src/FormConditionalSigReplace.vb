@@ -217,13 +217,16 @@ Public Class FormConditionalSigReplace
                                                 End If
                                                 '2. Signale tauschen
                                                 If df.Datei.Dateiname.ToLower = txtSigSuch.Text.ToLower Then
-                                                    ' Replace renames only the first matching frame. Add
+                                                    ' Replace renames only the first matching frame and
+                                                    ' drops the old model's count, so the next reader
+                                                    ' counts the new model. Add
                                                     ' inserts the new frame directly after the match
                                                     ' with the same angle and location. Exit For keeps
                                                     ' it to one change per signal and ends the counting,
                                                     ' so animFrameSum stops at the matched frame.
                                                     If radioReplace.Checked Then
                                                         df.Datei.Dateiname = txtSigNeu.Text
+                                                        df.AnimationenCount = Nothing
                                                         Exit For
                                                     Else
                                                         Dim newDfList = New List(Of ZusiCLIProject.FileLibrary.Zusi3.Strecke.Signal.Frame)(sig.Dateilinks)
@@ -250,21 +253,20 @@ Public Class FormConditionalSigReplace
                                                 End If
                                                 For Each mat In matrixList
                                                     Dim sbList = New List(Of Boolean)(mat.Signalbild)
+                                                    ' A cell shorter than animFrameSum is filled up with
+                                                    ' the false entries that the file leaves out.
+                                                    Do While sbList.Count < animFrameSum
+                                                        sbList.Add(False)
+                                                    Loop
                                                     ' This copy is taken before any shift, so remap
                                                     ' sources use old positions while targets use new
                                                     ' ones.
-                                                    Dim oldSbList = New List(Of Boolean)(mat.Signalbild)
+                                                    Dim oldSbList = New List(Of Boolean)(sbList)
                                                     ' numAni new false entries go in at animFrameSum,
                                                     ' right after the matched frame's block. Example:
                                                     ' sum 5, numAni 2: indices 5 and 6 are new, old
-                                                    ' index 5 moves to 7. Cells shorter than
-                                                    ' animFrameSum are skipped entirely, including the
-                                                    ' remapping.
+                                                    ' index 5 moves to 7.
                                                     If numAni.Value > 0 Then
-                                                        If sbList.Count < animFrameSum Then
-                                                            'nicht betroffen
-                                                            Continue For
-                                                        End If
                                                         For i As Integer = 0 To numAni.Value - 1
                                                             sbList.Insert(animFrameSum, False)
                                                         Next
