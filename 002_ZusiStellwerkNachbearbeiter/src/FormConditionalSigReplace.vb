@@ -279,7 +279,7 @@ Public Class FormConditionalSigReplace
                                                         ' loop, so the cell is still written and remapped
                                                         ' afterwards.
                                                         For i As Integer = 0 To -numAni.Value - 1
-                                                            If sbList.Count <= animFrameSum + numAni.Value Then
+                                                            If sbList.Count < animFrameSum + numAni.Value Then
                                                                 mat.Signalbild = sbList.ToArray
                                                                 'nicht weiter behandeln
                                                                 Continue For
