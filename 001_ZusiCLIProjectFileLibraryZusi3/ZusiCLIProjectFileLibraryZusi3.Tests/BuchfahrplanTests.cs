@@ -45,7 +45,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3.Tests
         {
             Buchfahrplan b = Lies();
             Assert.Equal(NL("RB 2001 Adorf - Bdorf - Cdorf - Ddorf", "Tfz 146\t366 t\tMbr 164 P", "160 km/h"), b.ToString("de-1979", null));
-            Assert.Equal(NL("Strecke Adorf - Bdorf - Cdorf - Ddorf", "RB 2001", "Mo-Fr\tTfz 146\t366 t\t153 m\tMbr 164 R/P", "160 km/h"), b.ToString("de-1979B", null));
+            Assert.Equal(NL("RB 2001 Adorf - Bdorf - Cdorf - Ddorf", "Tfz 146\t366 t\tMbr 164 R/P", "160 km/h"), b.ToString("de-1979B", null));
             Assert.Equal(NL("Strecke Adorf - Bdorf - Cdorf - Ddorf", "RB 2001", "Mo-Fr\tTfz 146\t366 t\t153 m\tMbr 164 P", "160 km/h"), b.ToString("de-2006", null));
             Assert.Equal(b.ToString("de-2006", null), b.ToString());
             Assert.StartsWith("\tRB 2001 Mo-Fr \t" + Environment.NewLine + "Adorf - Bdorf - Cdorf - Ddorf", b.ToString("de-1965", null));
@@ -64,6 +64,23 @@ namespace ZusiCLIProject.FileLibrary.Zusi3.Tests
                 b.EntrysToString(Buchfahrplan.CreateDefaultDE1979Config(false)));
             Assert.EndsWith(NL("\t\t\t100\t2.5\tBdorf\t08.05\t\t08.06\t", "\t\t\t\t3.5\tCdorf\t08.10\t\t08.11\t", "\t\t\t80\t4.5\tDdorf\t08.15\t\t\t"),
                 Buchfahrplan.ToFullContentATString(null, b, null, false));
+        }
+
+        [Fact]
+        public void EntrysToString_GntSpalteUndGegengleisOhneKm()
+        {
+            // Only the GNT limit changes, with an inverse type: the normal speed column stays plain.
+            Buchfahrplan b = Lies("<Zusi>" + Kopf.Replace(">", " GNTSpalte=\"1\">") +
+                Zeile(0, "Adorf", null, "08:00", "<FplvMax vMax=\"27.7778\"/><FplvMaxGNT vMax=\"27.7778\"/><Fplkm km=\"1.5\"/>") +
+                Zeile(1000, "Bdorf", "08:05", "08:06", "<FplvMaxGNT vMax=\"33.3333\" vMaxTyp=\"1\"/><Fplkm km=\"2.5\"/>") +
+                Zeile(3000, "Ddorf", "08:15", null, "<Fplkm km=\"4.5\"/>") + "</Buchfahrplan></Zusi>");
+            Assert.EndsWith("\t120\tDdorf\t4.5\t08.15\t\tlaufweg-3000|r|r|i,r|rcA,invers,i,r! |r!r|r|", b.ToFullContentDE2006String(true));
+
+            // A regular/wrong-track pair without km and without names.
+            b = Lies("<Zusi>" + Kopf + Zeile(0, "Adorf", null, "08:00", "<Fplkm km=\"1.5\"/>") +
+                "<FplZeile FplLaufweg=\"1500\" FplRglGgl=\"2\"/><FplZeile FplLaufweg=\"1500\" FplRglGgl=\"3\"/>" +
+                Zeile(3000, "Ddorf", "08:15", null, "<Fplkm km=\"4.5\"/>") + "</Buchfahrplan></Zusi>");
+            Assert.EndsWith(NL("\t\tAdorf\t1.5\t\t08.00\t", "\t\tDdorf\t4.5\t08.15\t\t"), b.ToFullContentDE2006String(false));
         }
 
         [Fact]
@@ -157,7 +174,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3.Tests
             Assert.NotSame(b.Zeilen[1], rest.Zeilen[0]);
             Assert.Equal(27.7778f, rest.Zeilen[0].FplvMax.vMax);
             Assert.Equal(2.5f, rest.Zeilen[0].Fplkm.km);
-            Assert.Equal(1.5f, rest.kmStart);
+            Assert.Equal(2.5f, rest.kmStart);
             Assert.Equal("2001", rest.Nummer);
         }
 

@@ -58,6 +58,17 @@ namespace ZusiCLIProject.FileLibrary.Zusi3.Tests
         }
 
         [Fact]
+        public void LayoutEngine_ErsteZeileMitMehrStilzellenAlsDieTabelle()
+        {
+            string NL = Environment.NewLine;
+            BuchfahrplanLayoutEngine engine = new BuchfahrplanLayoutEngine(false, 96);
+            int[] spalten;
+            Size groesse = engine.CalcSize("1\t2\tc|r|r|saege=1" + NL + "3\t4\tc|r", false, out spalten);
+            Assert.Equal(2, spalten.Length);
+            Assert.Equal(groesse, engine.CreateBitmap("1\t2\tc|r|r|saege=1" + NL + "3\t4\tc|r", false).Size);
+        }
+
+        [Fact]
         public void CrateMultipage_WiederholtKopfzeilenAufFolgeseiten()
         {
             string[] seiten = BuchfahrplanLayoutEngine.CrateMultipage(Inhalt(), false, 3);

@@ -23,7 +23,8 @@ namespace ZusiCLIProject.FileLibrary.Zusi3.Tests
             File.WriteAllText(Path.Combine(daten, "a.st3"), "<Zusi><Strecke>" + Element(1, 3, 7) + Element(2, 6000, 0) + Element(3, 6002, 3) + "</Strecke></Zusi>");
             File.WriteAllText(Path.Combine(daten, "b.st3"), "<Zusi><Strecke>" + Element(1, 2, 4) + "</Strecke></Zusi>");
             File.WriteAllText(Path.Combine(daten, "z.trn"), "<Zusi><Zug/></Zusi>");
-            Fahrplan f = ZusiTests.Lies("<Zusi><Fahrplan><StrModul><Datei Dateiname=\"a.st3\"/></StrModul><StrModul><Datei Dateiname=\"b.st3\"/></StrModul>" +
+            // The third module entry names no file, so it stays unloaded.
+            Fahrplan f = ZusiTests.Lies("<Zusi><Fahrplan><StrModul><Datei Dateiname=\"a.st3\"/></StrModul><StrModul><Datei Dateiname=\"b.st3\"/></StrModul><StrModul><Datei Dateiname=\"\"/></StrModul>" +
                 "<Zug><Datei Dateiname=\"z.trn\"/></Zug></Fahrplan></Zusi>").Fahrplaene[0];
 
             var puffer = new Dictionary<string, Zusi>();

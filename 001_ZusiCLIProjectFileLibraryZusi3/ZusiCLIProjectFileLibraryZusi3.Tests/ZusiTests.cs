@@ -1,3 +1,4 @@
+using System.Globalization;
 using System.IO;
 using System.Text;
 using System.Xml;
@@ -84,6 +85,29 @@ namespace ZusiCLIProject.FileLibrary.Zusi3.Tests
             Fuehrerstand.Grafik g = z.Fuehrerstaende[0].Grafiken[0];
             Assert.Equal("LZB", g.Melders[0].InstrName);
             Assert.Equal(40f, g.Zeigerinstrumente[0].ZeigerStuetzpunkte[0].ZeigerWert);
+        }
+
+        [Fact]
+        public void Zeiten_StehenInJederKulturImFestenFormat()
+        {
+            CultureInfo vorher = CultureInfo.CurrentCulture;
+            try
+            {
+                // fi-FI writes "." between hours and minutes, th-TH counts years in its own calendar.
+                foreach (string kultur in new[] { "fi-FI", "th-TH" })
+                {
+                    CultureInfo.CurrentCulture = new CultureInfo(kultur);
+                    string zeiten = "Ank=\"2020-01-01 08:05:00\" Abf=\"2020-01-01 08:06:00\"";
+                    string xml = Schreibe(Lies("<Zusi><Zug><FahrplanEintrag Betrst=\"A\" " + zeiten + "/></Zug>" +
+                        "<Buchfahrplan><FplZeile><FplAnk Ank=\"2020-01-01 08:05:00\"/><FplAbf Abf=\"2020-01-01 08:06:00\"/></FplZeile></Buchfahrplan></Zusi>"));
+                    Assert.Contains("<FahrplanEintrag " + zeiten, xml);
+                    Assert.Contains("<FplAnk Ank=\"2020-01-01 08:05:00\" /><FplAbf Abf=\"2020-01-01 08:06:00\" />", xml);
+                }
+            }
+            finally
+            {
+                CultureInfo.CurrentCulture = vorher;
+            }
         }
     }
 }

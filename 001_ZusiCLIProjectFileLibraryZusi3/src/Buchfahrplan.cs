@@ -236,7 +236,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
             if (deleteRP && !deleteMg) {
                 return (bremsstellung <= 0) || (bremsstellung > 5) ? bremsstellung.ToString() : new string[] { "?", "G", "R/P", "R/P", "R/P", "R/P" }[bremsstellung];
             }
-            return (bremsstellung <= 0) || (bremsstellung > 5) ? bremsstellung.ToString() : new string[] { "?", "G", "R/P", "R/P", "R/P", "R/P" }[bremsstellung];
+            return (bremsstellung <= 0) || (bremsstellung > 5) ? bremsstellung.ToString() : new string[] { "?", "G", "R/P", "Mg", "R/P", "Mg" }[bremsstellung];
         }
 
 
@@ -433,9 +433,8 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
 
             if (formatLang.ToLower() == "de") {
                 int timeCalcFormat;
-                // Letters make TryParse fail, so "1979S" falls to the 2006 layout; the year must
-                // be given alone.
-                if (int.TryParse(format, out timeCalcFormat)) {
+                // The year is the leading digits, so "1979S" gives the 1979 layout with style.
+                if (int.TryParse(new string((format ?? "").TakeWhile(char.IsDigit).ToArray()), out timeCalcFormat)) {
                     if (timeCalcFormat < 1972) {
                         return this.ToDE1965String((format ?? "").Contains("S"));
                     }else if (timeCalcFormat < 1999) {
@@ -607,6 +606,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
                         Size sizeOut2 = www.CalcSize(st2006, false, out sizeOut);
                         System.Drawing.Bitmap bmp2 = www.CreateBitmap(st2006, false, sizeOut2, sizeOut);
                         bmp2.Save("BuchfplTempResults\\" + rememberTempPath + ".2006.png");
+                        bmp2.Dispose();
                     }
                 }
             }
@@ -1840,7 +1840,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
 							z1.FplAbf = new FplZeile.EntryAbf();
 							z1.FplAbf.Abf = zPrev.Abf;
 						}
-						z1.FplRichtungswechsel = zc.FzgVerbandAktion > 0;
+						z1.FplRichtungswechsel = zPrev.FzgVerbandAktion > 0;
 					}
 					pos1++;
 					continue;
@@ -2002,9 +2002,9 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
             FplZeile[] cut0Old = new FplZeile[startIndex + 1];
             Array.Copy(this.Zeilen, 0, cut0Old, 0, cut0Old.Length);
 
-            // kmStart comes from the first row with a km over the whole unsplit list, not from the
-            // cut row, and is also used as the fallback km for the second part.
-            foreach (FplZeile z2 in this.Zeilen) {
+            // kmStart comes from the second part's first row with a km, and is also used as the
+            // fallback km for its cut row.
+            foreach (FplZeile z2 in cut1Old) {
                 if (z2.Fplkm == null) continue;
                 if (z2.Fplkm.HasKmSprung) outs.kmStart = z2.Fplkm.FplkmNeu;
                 else outs.kmStart = z2.Fplkm.km;

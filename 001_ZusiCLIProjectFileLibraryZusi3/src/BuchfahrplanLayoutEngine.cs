@@ -124,7 +124,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
             }
 
             // A scratch bitmap is used only to get a Graphics for measuring.
-            Bitmap debugMap = new Bitmap(10, 10);
+            using (Bitmap debugMap = new Bitmap(10, 10))
             using (var gr = Graphics.FromImage(debugMap))
             {
                 gr.TextRenderingHint = TextRenderingHint;
@@ -167,11 +167,12 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
 
 
                     // Keeps the per-column maximum sawtooth count across all rows. Every row's
-                    // array has colms entries, so the element-wise max stays in range.
+                    // array has at least colms entries, more where its style has more cells, so
+                    // the element-wise max runs over the shorter of the two.
                     var saeg = ExtractSaegezahnCountStyle(sty, colms);
                     if (saegezaehne == null) saegezaehne = saeg;
                     else
-                        for (int n = 0; n < saegezaehne.Length; n++)
+                        for (int n = 0; n < Math.Min(saegezaehne.Length, saeg.Length); n++)
                             saegezaehne[n] = Math.Max(saegezaehne[n], saeg[n]);
 
                     bool[] tst, ten;
@@ -184,7 +185,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
                             if (ten[n]) tunnel[n] = true;
                     }
                     else
-                        for (int n = 0; n < tunnel.Length; n++)
+                        for (int n = 0; n < Math.Min(tunnel.Length, tst.Length); n++)
                         {
                             if (tst[n]) tunnel[n] = true;
                             if (ten[n]) tunnel[n] = true;
@@ -302,13 +303,13 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
                 // see them.
                 if (saegezaehne != null)
                 {
-                    for (int n = 0; n < saegezaehne.Length; n++)
+                    for (int n = 0; n < Math.Min(saegezaehne.Length, tableLines.Count); n++)
                         if (saegezaehne[n] > 0)
                             tableLines[n] += GetWidthForSaegezahnzahl(saegezaehne[n]);
                 }
                 if (tunnel != null)
                 {
-                    for (int n = 0; n < tunnel.Length; n++)
+                    for (int n = 0; n < Math.Min(tunnel.Length, tableLines.Count); n++)
                         tableLines[n] += GetWidthForTunnel(tunnel[n]);
                 }
 
@@ -436,7 +437,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
 
 
             if (TextRenderingHint == Text.TextRenderingHint.SingleBitPerPixelGridFit || TextRenderingHint == Text.TextRenderingHint.SingleBitPerPixel)
-                map = map.Clone(new Rectangle(new Point(0, 0), imageSize), fourBitPalette ? PixelFormat.Format4bppIndexed : PixelFormat.Format1bppIndexed);
+                using (var full = map) map = full.Clone(new Rectangle(new Point(0, 0), imageSize), fourBitPalette ? PixelFormat.Format4bppIndexed : PixelFormat.Format1bppIndexed);
             return map;
         }
 
@@ -609,7 +610,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
                     {
                         var nLeft = widthS - SmallLines * 2 - (n * SmallLines * 3);
                         var nHalfHeight = (int)Math.Round((FontData.Height + HeightSpacing) / 4d);
-                        Pen p = new Pen(Color.Black, SmallLines) { StartCap = LineCap.Round, EndCap = LineCap.Round };
+                        using (Pen p = new Pen(Color.Black, SmallLines) { StartCap = LineCap.Round, EndCap = LineCap.Round })
 
                         if (DoppelteSaegezaehne)
                             for (int x = 0; x < 4; x++)
@@ -953,7 +954,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
 
                     var saeg2 = ExtractSaegezahnCountStyle(sty, tableSize.Length);
                     if (saeg == null) saeg = saeg2;
-                    else for (int n = 0; n < saeg.Length; n++)
+                    else for (int n = 0; n < Math.Min(saeg.Length, saeg2.Length); n++)
                         {
                             saeg[n] = Math.Max(saeg[n], saeg2[n]);
                         }
@@ -970,7 +971,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
                     }
                     else
                     {
-                        for (int n = 0; n < tunn.Length; n++)
+                        for (int n = 0; n < Math.Min(tunn.Length, t1.Length); n++)
                         {
                             if (t1[n]) tunn[n] = true;
                             if (t2[n]) tunn[n] = true;
@@ -1050,7 +1051,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
                     p = p.Replace("]-Ende", "");
                     p = p.Replace("[", "");
                     p = p.Replace("]", "");
-                    p = p.Replace(")-Ende", " ");
+                    p = p.Replace(")-Ende", "");
                     p = p.Replace("(", "");
                     p = p.Replace(")", " ");
                     p = "\u00A0" + p + "\u00A0";
@@ -1330,7 +1331,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
         {
             var font = GetFontWithStyle(style);
 
-            if (KlammerSpacingWorkaround && s1.Contains("〉"))
+            if (KlammerSpacingWorkaround && s1.Contains("〉") && s1.Length > 1)
             {
                 //Workaround:
                 // -Remove Whitespace-Character(165).-

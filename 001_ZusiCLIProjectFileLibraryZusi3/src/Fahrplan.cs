@@ -190,6 +190,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
                 // range.
                 if (str == null ||
                     str.Datei == null ||
+                    str.Datei.Content == null ||
                     str.Datei.Content.Strecken == null)
                 {
                     continue;

@@ -126,10 +126,9 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
             [EditorBrowsable(EditorBrowsableState.Never)]
             public string AnkInternal
             {
-                // Written in a fixed form. Reading back goes through DateTime.Parse, which depends
-                // on the current culture.
-                get { return this.Ank.ToString("yyyy-MM-dd HH:mm:ss"); }
-                set { this.Ank = DateTime.Parse(value); }
+                // Written and read back in a fixed form, whatever the current culture.
+                get { return this.Ank.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture); }
+                set { this.Ank = DateTime.Parse(value, System.Globalization.CultureInfo.InvariantCulture); }
             }
             [XmlIgnore]
             public EnumFplEintrag FplEintrag { get; set; }
@@ -158,8 +157,8 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
             [EditorBrowsable(EditorBrowsableState.Never)]
             public string AbfInternal
             {
-                get { return this.Abf.ToString("yyyy-MM-dd HH:mm:ss"); }
-                set { this.Abf = DateTime.Parse(value); }
+                get { return this.Abf.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture); }
+                set { this.Abf = DateTime.Parse(value, System.Globalization.CultureInfo.InvariantCulture); }
             }
             [XmlIgnore]
             public DateTime Abf { get; set; }
@@ -798,6 +797,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
                     var swp12 = currentLimitG3;
                     var swp13 = bufferdColumnTwoIsRc;
                     var swp14 = bufferdColumnTwoIsRcA;
+                    var swp15 = bufferdColumnTwoIsInvers;
                     speedLimitsG = speedLimitsGGNT;
                     speedLimits = speedLimitsGNT;
                     // These assignments write into FplvMax of this entry and of the neighbouring
@@ -825,6 +825,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
                     bufferdColumnTwoIsRcAGNT = bufferdColumnTwoIsRcA;
                     bufferdColumnTwoIsRc = swp13;
                     bufferdColumnTwoIsRcA = swp14;
+                    bufferdColumnTwoIsInvers = swp15;
 
                     speedLimitsG = swp1;
                     speedLimits = swp2;
@@ -927,9 +928,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
             // The km is shown only when the row prints anything in the third column, ends a
             // saw-tooth, has a km jump or shows a tunnel.
             bool showKmGgl = (this.Fplkm != null) && (!String.IsNullOrEmpty(thirdRechts) ||  showKmSpecialByss || this.Fplkm.HasKmSprung || (this.FplTunnel != null && (!hasGgl || settings.UseDebugGgl) && settings.ShowTunnel));
-            // This reads gglEntry.Fplkm.HasKmSprung whenever gglEntry is set and the earlier terms
-            // are false, so a Ggl entry reaching this point needs an Fplkm.
-            bool showKmCb = (gglEntry != null) && (!String.IsNullOrEmpty(thirdRechts) || showKmSpecialByss || gglEntry.Fplkm.HasKmSprung || (this.FplTunnel != null && (!hasGgl || settings.UseDebugGgl) && settings.ShowTunnel));
+            bool showKmCb = (gglEntry != null) && (!String.IsNullOrEmpty(thirdRechts) || showKmSpecialByss || (gglEntry.Fplkm != null && gglEntry.Fplkm.HasKmSprung) || (this.FplTunnel != null && (!hasGgl || settings.UseDebugGgl) && settings.ShowTunnel));
 
             string kmgnt;
             // The km comes from the first matching case. This entry's own km wins over the Ggl

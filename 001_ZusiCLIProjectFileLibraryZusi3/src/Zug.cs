@@ -122,13 +122,14 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
             {
                 get
                 {
-                    return Ank.ToString("yyyy-MM-dd HH:mm:ss");
+                    return Ank.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture);
                 }
                 set
                 {
-                    // DateTime.Parse follows the current culture and throws FormatException on
-                    // text it cannot read, which stops the whole Deserialize call.
-                    Ank = DateTime.Parse(value);
+                    // DateTime.Parse reads the fixed form whatever the current culture and throws
+                    // FormatException on text it cannot read, which stops the whole Deserialize
+                    // call.
+                    Ank = DateTime.Parse(value, System.Globalization.CultureInfo.InvariantCulture);
                 }
             }
 
@@ -150,7 +151,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
 
             /// <summary>
             /// Follows the same pattern as AnkInternal: a fixed "yyyy-MM-dd HH:mm:ss" text when
-            /// writing, and a culture-dependent DateTime.Parse when reading.
+            /// writing, and DateTime.Parse with the invariant culture when reading.
             /// </summary>
             [System.Xml.Serialization.XmlAttributeAttribute("Abf")]
             [System.ComponentModel.EditorBrowsable(System.ComponentModel.EditorBrowsableState.Never)]
@@ -158,11 +159,11 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
             {
                 get
                 {
-                    return Abf.ToString("yyyy-MM-dd HH:mm:ss");
+                    return Abf.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture);
                 }
                 set
                 {
-                    Abf = DateTime.Parse(value);
+                    Abf = DateTime.Parse(value, System.Globalization.CultureInfo.InvariantCulture);
                 }
             }
 
