@@ -29,14 +29,16 @@ Public Class BerichtTests
     <Fact>
     Public Sub Button6_KopiertReplaceAufrufeFuerBlockstellen()
         ' Adorf - Bk Mitte - Bdorf in both directions across modules A and B, and Bdorf - Sbk 7 - Adorf.
+        ' Reference 9 names an element A lacks, so route A1 A9 has no target.
         inst.Schreibe("Routes\A.st3", Modul({Element(1, True, "Adorf"), Element(2, True, "Bk Mitte"), Element(3, False, "Bk Mitte"), Element(4, False, "Adorf")},
-                                           Fahrstrasse("A1", "A2"), Fahrstrasse("A3", "A4")))
+                                           Fahrstrasse("A1", "A2"), Fahrstrasse("A3", "A4"), Fahrstrasse("A1", "A9")).Replace("<Strecke>", "<Strecke><Datei Dateiname=""A.ls3"" /><ReferenzElemente ReferenzNr=""9"" StrElement=""99"" />"))
         inst.Schreibe("Routes\B.st3", Modul({Element(1, True, "Bdorf"), Element(2, False, "Bdorf"), Element(3, False, "Bdorf"), Element(4, False, "Sbk 7")},
                                            Fahrstrasse("A2", "B1"), Fahrstrasse("B2", "A3"), Fahrstrasse("B3", "B4"), Fahrstrasse("B4", "A4")))
         inst.Schreibe("StellwerkList.xml", <StellwerksListe><Stellwerk Name="Bf"><Vorhanden Name="Bf" Modul="Routes\B.st3"/></Stellwerk></StellwerksListe>.ToString())
 
         Using form As New Form1()
-            Assert.Equal({"Es wurden für 1/1 Blockstellen Zuordnungen gefunden, 4 gingen über Ersatzmaßnahmen, 2 Fehler in die Zwischenablage kopiert"},
+            Assert.Equal({"Schwerwiegender Fehler: Ziel der Fahrstraße konnte nicht ermittelt werden: A1 A9 Zugehörige Landschaft: A.ls3",
+                          "Es wurden für 1/1 Blockstellen Zuordnungen gefunden, 4 gingen über Ersatzmaßnahmen, 2 Fehler in die Zwischenablage kopiert"},
                          Installation.Klicke(form, "Button6_Click"))
         End Using
         Dim zeilen = Clipboard.GetText().Split({Environment.NewLine}, StringSplitOptions.None)

@@ -44,7 +44,9 @@ Public Class ErsatzsignalTests
                 <BauformFeature Name="Sp Dr S60" SupportsHp0NebenrotZs1="true"/>
                 <BauformFeature Name="E43" SupportsGr0="true"/>
                 <Gr0Ersetzungseintrag OldFile="Signals\Asig.lod.ls3" NewFile="Signals\Asig-V2.lod.ls3"/>
+                <Gr0Ersetzungseintrag OldFile="Signals\Asig-V2.lod.ls3" NewFile="Signals\Asig.lod.ls3"/>
                 <NebenrotErsetzungseintrag OldFile="Signals\Esig.lod.ls3" NewFile="Signals\Esig-V2.lod.ls3"/>
+                <NebenrotErsetzungseintrag OldFile="Signals\Esig-V1.lod.ls3" NewFile="Signals\Esig-V2.lod.ls3"/>
             </StellwerksListe>.ToString())
     End Sub
 
@@ -73,6 +75,8 @@ Public Class ErsatzsignalTests
 
     <Fact>
     Public Sub Button4_TauschtSignalmodelleUndPasstSignalbilderAn()
+        ' In b the event points at the last column, Zs8.
+        inst.Schreibe("Routes\B\b.st3", File.ReadAllText(Path.Combine(inst.Daten, "Routes/B/b.st3")).Replace("Wert=""4""", "Wert=""5"""))
         Dim texte = Klicke(True, True)
 
         Assert.Equal({"1 Signals\Asig-V2.lod.ls3 3 3: 25:29=5", "2 Signals\Esig-V2.lod.ls3 3 3: 25:29=5", "3 Signals\Esig-V2.lod.ls3 2 3: 11:29=4"}, Signale("Routes\A\a.st3"))
@@ -80,7 +84,7 @@ Public Class ErsatzsignalTests
         Dim notiz = Assert.Single(Notizen("Routes\A\a.st3", "//InfoGegenRichtung"))
         Assert.StartsWith("ZusiStellwerkNachbearbeiter: Version ", notiz)
         Assert.EndsWith("Durchgeführte Aktionen: Anpassung gemäß Vorlage Gr0 Anpassung gemäß Vorlage Nebenrot ", notiz)
-        Assert.Equal({"1 Signals\Asig-V2.lod.ls3 3 3: 25:29=5"}, Signale("Routes\B\b.st3"))
+        Assert.Equal({"1 Signals\Asig-V2.lod.ls3 3 3: 25:29=6"}, Signale("Routes\B\b.st3"))
         Assert.Equal({inst.Daten & "\Routes\A\a.st3", inst.Daten & "\Routes\B\b.st3"}, File.ReadAllLines(aufrufe))
         Assert.Equal("Im Modul a.st3 wurde folgendes Angepasst:Gr0;Bf, E43;Nebenrot;Af, Sp Dr S60", texte(1))
         Assert.Equal("Fertig!", texte.Last())
@@ -95,6 +99,22 @@ Public Class ErsatzsignalTests
         Assert.Equal({b}, Signale("Routes\B\b.st3"))
         Assert.EndsWith("Durchgeführte Aktionen: " & aktion, Assert.Single(Notizen("Routes\A\a.st3", "//InfoGegenRichtung")))
         Assert.Equal(If(gr0, 2, 1), File.ReadAllLines(aufrufe).Length)
+    End Sub
+
+    <Fact>
+    Public Sub Button4_ModellMitWenigerAnimationen_NimmtDieLetztenSpaltenDesBlocks()
+        ' Frames Zs, Asig-V2 (3 animations, back to Asig with 2), Mast; the row lights Zs1, Hp0 and the mast.
+        inst.Schreibe("Routes\B\b.st3",
+            <Zusi><Strecke><StrElement Nr="1"><InfoGegenRichtung>
+                <Signal Signalname="A" NameBetriebsstelle="X" Stellwerk="Cf">
+                    <SignalFrame><Datei Dateiname="Signals\Zs.lod.ls3"/></SignalFrame>
+                    <SignalFrame><Datei Dateiname="Signals\Asig-V2.lod.ls3"/></SignalFrame>
+                    <SignalFrame><Datei Dateiname="Signals\Mast.ls3"/></SignalFrame>
+                    <MatrixEintrag Signalbild="73"><Ereignis Er="28"/></MatrixEintrag>
+                </Signal></InfoGegenRichtung></StrElement></Strecke></Zusi>.ToString())
+        Dim texte = Klicke(True, False)
+        Assert.Contains("Fehler: Detection könnte ein Gegengleis kennzeichnen in Zs1 oder Zs7 erkannt haben : X Signal: A", texte)
+        Assert.Equal("49", inst.Lies("Routes\B\b.st3").SelectSingleNode("//MatrixEintrag/@Signalbild").Value)
     End Sub
 
     <Fact>

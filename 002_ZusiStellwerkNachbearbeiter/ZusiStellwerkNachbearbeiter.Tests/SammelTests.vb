@@ -30,6 +30,8 @@ Public Class SammelTests
         inst.Schreibe("Routes\Deutschland\A\a.ls3",
             <Zusi><Landschaft>
                 <Verknuepfte><Datei Dateiname="Routes\Deutschland\A\bahnhof.ls3"/><p X="200" Y="100"/><phi/></Verknuepfte>
+                <Verknuepfte GruppenName="Gruppe"><Datei Dateiname="Routes\Deutschland\A\bahnhof.ls3"/><p/><phi/></Verknuepfte>
+                <Verknuepfte><Datei Dateiname="Routes\Deutschland\A\bahnhof.ls3"/><p/><phi Z="1.5"/></Verknuepfte>
             </Landschaft></Zusi>.ToString())
         inst.Schreibe("Routes\Deutschland\A\bahnhof.ls3",
             <Zusi><Landschaft>
@@ -94,6 +96,11 @@ Public Class SammelTests
         Using form As New Form1()
             Assert.Equal({"2 neue Positionen aufgesammelt"}, Installation.Klicke(form, "Button10_Click"))
             Assert.Equal({"0 neue Positionen aufgesammelt"}, Installation.Klicke(form, "Button10_Click"))
+            ' A landscape without links, and a module left out by Einzelabfrage.
+            inst.Schreibe("Routes\Deutschland\B\b.ls3", <Zusi><Landschaft/></Zusi>.ToString())
+            CType(form.Controls("CheckBox1"), CheckBox).Checked = True
+            Assert.Equal({"Soll Routes\Deutschland\A\a.st3 ausgewertet werden?", "Soll Routes\Deutschland\B\b.st3 ausgewertet werden?", "0 neue Positionen aufgesammelt"},
+                         Installation.Klicke(form, "Button10_Click", Function(f, text) If(text.Contains("a.st3"), DialogResult.No, DialogResult.Yes)))
         End Using
         Dim orte = inst.Lies("StellwerkList.xml").SelectNodes("//Stellwerk[@Name='<Platzhalter Stellwerkspositionen>']/StellwerkLocation").Cast(Of XmlElement).ToArray()
         Assert.Equal(2, orte.Length)

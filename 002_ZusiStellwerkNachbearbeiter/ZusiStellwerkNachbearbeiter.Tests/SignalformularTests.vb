@@ -35,7 +35,8 @@ Public Class SignalformularTests
         inst.Schreibe(Kennlicht, Installation.Modell("Kennlicht"))
         inst.Schreibe("Routes\A.st3",
             <Zusi><Strecke>
-                <StrElement Nr="1"><InfoNormRichtung><%= Signal("A", {Mast, Vsig, Kennlicht}, <MatrixEintrag Signalbild="3"/>, <MatrixEintrag Signalbild="2"/>, <MatrixEintrag Signalbild="13"><Ereignis Er="29" Wert="4"/></MatrixEintrag>) %></InfoNormRichtung></StrElement>
+                <StrElement Nr="1"><InfoNormRichtung><%= Signal("A", {Mast, Vsig, Kennlicht}, <MatrixEintrag Signalbild="3"/>, <MatrixEintrag Signalbild="2"/>, <MatrixEintrag Signalbild="13"><Ereignis Er="29" Wert="4"/></MatrixEintrag>) %>
+                    <%= Signal("D", {Nothing, Mast}, <MatrixEintrag Signalbild="3"/>) %></InfoNormRichtung></StrElement>
                 <StrElement Nr="2"><InfoGegenRichtung><%= Signal("B", {Vsig, Zusatz}) %></InfoGegenRichtung></StrElement>
                 <StrElement Nr="3"><InfoGegenRichtung><%= Signal("C", {Mast, Vsig, Kennlicht}, <MatrixEintrag Signalbild="9"/>) %></InfoGegenRichtung></StrElement>
             </Strecke></Zusi>.ToString())
@@ -75,14 +76,14 @@ Public Class SignalformularTests
         Assert.Equal("0001 g  //X A" & Environment.NewLine & "0003 b  //X C", f.Controls("txtStrEl").Text)
 
         Assert.Equal({"A: Mast.ls3,Vsig.lod.ls3,Zusatz.lod.ls3,Kennlicht.ls3 3 2 21/29=5/19=ZusiStellwerkNachbearbeiter: SignalbildWertErhöht: 29, Beschr: , Alter Wert: 4",
-                      "B: Vsig.lod.ls3,Zusatz.lod.ls3 ", "C: Mast.ls3,Vsig.lod.ls3,Zusatz.lod.ls3,Kennlicht.ls3 17"}, Ersetzung())
+                      "D: Mast.ls3 3", "B: Vsig.lod.ls3,Zusatz.lod.ls3 ", "C: Mast.ls3,Vsig.lod.ls3,Zusatz.lod.ls3,Kennlicht.ls3 17"}, Ersetzung())
         Assert.Equal("1", inst.Lies("Routes\A_neu.st3").SelectSingleNode("//Signal[@Signalname='A']/SignalFrame[3]/p/@X").Value)
     End Sub
 
     <Fact>
     Public Sub FormConditionalSigReplace_ErsetztNurDasModell()
         SchreibeStrecke()
-        Assert.Equal({"A: Mast.ls3,Zusatz.lod.ls3,Kennlicht.ls3 3 2 13/29=4", "B: Vsig.lod.ls3,Zusatz.lod.ls3 ", "C: Mast.ls3,Vsig.lod.ls3,Kennlicht.ls3 9"},
+        Assert.Equal({"A: Mast.ls3,Zusatz.lod.ls3,Kennlicht.ls3 3 2 13/29=4", "D: Mast.ls3 3", "B: Vsig.lod.ls3,Zusatz.lod.ls3 ", "C: Mast.ls3,Vsig.lod.ls3,Kennlicht.ls3 9"},
                      Ersetzung("0001 g  //X A", ersetzen:=True, anzahl:=0))
     End Sub
 
@@ -95,6 +96,8 @@ Public Class SignalformularTests
         Dim signale = Ersetzung("0001 g  //X A", ersetzen:=True, anzahl:=anzahl, werte:=werte)
         Assert.StartsWith(erwartet, signale(0))
         Assert.EndsWith("Alter Wert: 4", signale(0))
+        ' D, on the same element without the searched model, stays as it was.
+        Assert.Equal("D: Mast.ls3 3", signale(1))
         Assert.Equal("", CType(inst.Lies("Routes\A_neu.st3").SelectSingleNode("//Signal[@Signalname='A']/SignalFrame[2]"), XmlElement).GetAttribute("Animationen"))
     End Sub
 

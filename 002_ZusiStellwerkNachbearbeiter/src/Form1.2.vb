@@ -99,24 +99,27 @@ Partial Public Class Form1
                         Next
                     End If
                 End If
+                ' A module left out of the buffer, e.g. by Einzelabfrage, adds nothing.
+                If zs3 Is Nothing Then Continue For
                 For Each Strecke In zs3.Strecken
                     Strecke.LandschaftsDatei.Load(ZusiDataDirs, buff)
                     Dim land = Strecke.LandschaftsDatei.Content.Landschaften(0)
+                    ' A landscape without links adds nothing.
+                    If land.Verknuepfungen Is Nothing Then Continue For
                     For Each verkn In land.Verknuepfungen
 
-                        ' Grouped links other than "Kachel" are not descended into. They are
-                        ' tolerated only for these two route folders and otherwise abort the run.
+                        ' Grouped links other than "Kachel" are not descended into; outside these
+                        ' two route folders they are skipped as well.
                         If verkn.GruppenName <> "" And verkn.GruppenName <> "Kachel" Then
                             If land.Verknuepfungen(0).Datei.Dateiname.ToLower.Contains("Routes\Deutschland\32U_0005_0057\000537_005690_Ihringshausen\".ToLower) Or land.Verknuepfungen(0).Datei.Dateiname.ToLower.Contains("Routes\Deutschland\32U_0004_0057\000394_005696_Hengstey\".ToLower) Then
 
                             Else
-                                Throw New ArgumentException
+                                Continue For
                             End If
                         Else
                             ' Positions below are sums of offsets with no rotation applied, so a
                             ' rotated link is accepted only when the landscape's first link lies
-                            ' in one of these route folders. Otherwise the exception ends the
-                            ' whole run before anything is written.
+                            ' in one of these route folders. Otherwise the link is skipped.
                             If verkn.Rotaion.X <> 0 Or verkn.Rotaion.Y <> 0 Or verkn.Rotaion.Z <> 0 Then
 
                                 If land.Verknuepfungen(0).Datei.Dateiname.ToLower.Contains("Routes\Deutschland\32U_0004_0056\000360_005648_Koeln-Muelheim\".ToLower) Or land.Verknuepfungen(0).Datei.Dateiname.ToLower.Contains("Routes\Deutschland\32U_0005_0057\000471_005689_Brilon_Wald\".ToLower) Or land.Verknuepfungen(0).Datei.Dateiname.ToLower.Contains("Routes\Deutschland\32U_0005_0057\000531_005696_Immenhausen\".ToLower) _
@@ -124,7 +127,7 @@ Partial Public Class Form1
                                  Or land.Verknuepfungen(0).Datei.Dateiname.ToLower.Contains("Routes\Deutschland\32U_0005_0057\000532_005693_Moenchehof\".ToLower) Or land.Verknuepfungen(0).Datei.Dateiname.ToLower.Contains("Routes\Deutschland\32U_0005_0061\000489_006071_Niebuell\".ToLower) Then
 
                                 Else
-                                    Throw New ArgumentException
+                                    Continue For
                                 End If
                             End If
                             verkn.Datei.Load(ZusiDataDirs, buff)
@@ -284,7 +287,7 @@ BNext:
                                     new_.Insert(breakOnIndex + ffoutcount, False)
                                 Next
                                 For i2 As Integer = newoutcount To ffoutcount - 1
-                                    new_.RemoveAt(breakOnIndex + ffoutcount)
+                                    new_.RemoveAt(breakOnIndex + newoutcount)
                                 Next
                                 ' The lit column moves from the block's first column to its new
                                 ' last one. If the row does not fit that pattern, a message
@@ -312,7 +315,7 @@ BNext:
                                         ' Signalbild is already the new one, so an index past
                                         ' breakOnIndex is shifted by newoutcount - ffoutcount
                                         ' before reading it.
-                                        If ev.Er = 28 AndAlso ausgang.Count > 0 AndAlso (names(ausgang(0)) = "Zs1" Or names(ausgang(0)) = "Zs7") AndAlso (mat.Signalbild(ausgang(0)) And ausgang(0) <= breakOnIndex Or mat.Signalbild(ausgang(0) + newoutcount - ffoutcount) And ausgang(0) > breakOnIndex) Then
+                                        If ev.Er = 28 AndAlso ausgang.Count > 0 AndAlso (names(ausgang(0)) = "Zs1" Or names(ausgang(0)) = "Zs7") AndAlso (ausgang(0) <= breakOnIndex AndAlso mat.Signalbild(ausgang(0)) OrElse ausgang(0) > breakOnIndex AndAlso mat.Signalbild(ausgang(0) + newoutcount - ffoutcount)) Then
                                             ev.Er = ev.Er
                                             sig.Signalname = sig.Signalname
                                             sig.NameBetriebsstelle = sig.NameBetriebsstelle
@@ -331,7 +334,8 @@ BNext:
 
 
                                             Dim name1P As String = names(ev.Wert)
-                                            Dim name2P As String = names(ev.Wert + steigung)
+                                            ' Past the old layout's last column there is no name.
+                                            Dim name2P As String = If(ev.Wert + steigung < names.Count, names(ev.Wert + steigung), "")
                                             ' Only a one-letter Beschr can prompt. A letter that
                                             ' fits the shifted name but not the current one shifts
                                             ' without asking.

@@ -204,10 +204,10 @@ Partial Public Class Form1
         If modiGr0 Then
             For Each ProblemErsatzModul As StellwerksListe.Ersetzungseintrag In SL.Gr0Ersetzungsliste
                 ' With modiSignal the key is the new file mapped to itself, so signals that
-                ' already use the replacement are processed again. Otherwise OldFile is mapped to
-                ' NewFile.
+                ' already use the replacement are processed again; entries sharing a new file give
+                ' one key. Otherwise OldFile is mapped to NewFile.
                 If modiSignal Then
-                    Gr0EinfList.Add(ProblemErsatzModul.NewFile, ProblemErsatzModul.NewFile)
+                    Gr0EinfList(ProblemErsatzModul.NewFile) = ProblemErsatzModul.NewFile
                 Else
                     Gr0EinfList.Add(ProblemErsatzModul.OldFile, ProblemErsatzModul.NewFile)
                 End If
@@ -216,7 +216,7 @@ Partial Public Class Form1
         If modiRot Then
             For Each ProblemErsatzModul As StellwerksListe.Ersetzungseintrag In SL.NebenrotErsetzungsliste
                 If modiSignal Then
-                    RotList.Add(ProblemErsatzModul.NewFile, ProblemErsatzModul.NewFile)
+                    RotList(ProblemErsatzModul.NewFile) = ProblemErsatzModul.NewFile
                 Else
                     RotList.Add(ProblemErsatzModul.OldFile, ProblemErsatzModul.NewFile)
                 End If
@@ -300,6 +300,8 @@ EreignisEingefuegt:
                         If MessageBox.Show(String.Format("SVN-Commit von Datei {0} nicht aktuell.", Dateiname), "Sicherungskopie", MessageBoxButtons.OKCancel) = Windows.Forms.DialogResult.Cancel Then Return
                     End If
                 Catch ex As Exception
+                    ' svn could not be asked, e.g. because it is not installed.
+                    If MessageBox.Show(String.Format("Datei {0} nicht SVN-Versioniert. Bitte Sicherungskopie von Hand sicherstellen.", Dateiname), "Sicherungskopie", MessageBoxButtons.OKCancel) = Windows.Forms.DialogResult.Cancel Then Return
                 End Try
 
                 ' Overwrites any existing file. Encoding.UTF8 writes a byte order mark, and

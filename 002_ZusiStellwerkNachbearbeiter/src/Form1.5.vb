@@ -76,7 +76,7 @@ Partial Public Class Form1
                         End Try
 
 
-                        If fstr.Startpunkte(0).Destination.Destination Is Nothing Then
+                        If fstr.Startpunkte(0).Destination.Destination Is Nothing OrElse fstr.Zielpunkte(0).Destination.Destination Is Nothing Then
                             MessageBox.Show("Schwerwiegender Fehler: Ziel der Fahrstraße konnte nicht ermittelt werden: " & fstr.FahrstrName & " Zugehörige Landschaft: " & vstr.LandschaftsDatei.Dateiname, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
                             Continue For
                         End If

@@ -192,12 +192,12 @@ Partial Public Class Form1
             ' Only the first landscape of each file is read; an empty Landschaften throws here.
             Dim Landschaft1 As Zusi3.Landschaft = Str3.LandschaftsDatei.Content.Landschaften(0)
             For Each v1 As Zusi3.Landschaft.Verknuepfung In Landschaft1.Verknuepfungen
-                ' A link with a group name other than "Kachel" is not searched for huts. It throws
-                ' unless the first link's file lies in the listed route folder. The path check
-                ' compares lower-cased text.
+                ' A link with a group name other than "Kachel" is not searched for huts, and so is
+                ' a rotated link unless the first link's file lies in a listed route folder. The
+                ' path check compares lower-cased text.
                 If v1.GruppenName <> "" And v1.GruppenName <> "Kachel" Then
                     If Not Landschaft1.Verknuepfungen(0).Datei.Dateiname.ToLower.Contains("Routes\Deutschland\32U_0005_0057\000537_005690_Ihringshausen\".ToLower) Then
-                        Throw New System.ArgumentException
+                        Continue For
                     End If
                 Else
                     If Not ((v1.Rotaion.X = 0) And (v1.Rotaion.Y = 0) And (v1.Rotaion.Z = 0)) Then
@@ -205,7 +205,7 @@ Partial Public Class Form1
                                       Landschaft1.Verknuepfungen(0).Datei.Dateiname.ToLower.Contains("Routes\Deutschland\32U_0005_0057\000531_005696_Immenhausen\".ToLower) Or _
                                       Landschaft1.Verknuepfungen(0).Datei.Dateiname.ToLower.Contains("Routes\Deutschland\32U_0005_0057\000531_005690_Obervellmar\".ToLower) Or _
                                       Landschaft1.Verknuepfungen(0).Datei.Dateiname.ToLower.Contains("Routes\Deutschland\32U_0005_0057\000530_005701_Grebenstein\".ToLower))) Then
-                            Throw New System.ArgumentException
+                            Continue For
                         End If
                     End If
 

@@ -81,9 +81,9 @@ Partial Public Class Form1
                     Catch ex As Exception
                         Continue For
                     End Try
-                    ' A route without a resolved start element can't be used as a key in either
-                    ' map, so it is reported and skipped.
-                    If fstr.Startpunkte(0).Destination.Destination Is Nothing Then
+                    ' A route without a resolved start or target element can't be used as a key in
+                    ' either map, so it is reported and skipped.
+                    If fstr.Startpunkte(0).Destination.Destination Is Nothing OrElse fstr.Zielpunkte(0).Destination.Destination Is Nothing Then
                         MessageBox.Show("Schwerwiegender Fehler: Ziel der Fahrstraße konnte nicht ermittelt werden: " & fstr.FahrstrName & " Zugehörige Landschaft: " & strecke.LandschaftsDatei.Dateiname, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
                         Continue For
                     End If

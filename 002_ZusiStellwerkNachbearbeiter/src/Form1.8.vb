@@ -216,7 +216,7 @@ Partial Public Class Form1
                 MyBase.New()
             End Sub
 
-            Public Sub New(Name As String, Kategorie As String, SupportsGr0 As Boolean, SupportsHp0NebenrotZs1 As Boolean, MaxKabellaenge As Boolean)
+            Public Sub New(Name As String, Kategorie As String, SupportsGr0 As Boolean, SupportsHp0NebenrotZs1 As Boolean, MaxKabellaenge As Single)
                 Me.New()
                 Me.Name = Name
                 Me.Kategorie = Kategorie

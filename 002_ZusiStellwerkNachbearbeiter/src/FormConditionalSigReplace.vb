@@ -132,8 +132,6 @@ Public Class FormConditionalSigReplace
     End Sub
 
     Private Sub btnSave_Click(sender As Object, e As EventArgs) Handles btnSave.Click
-        Dim str3f = System.IO.File.OpenRead(txtSt3Open.Text)
-
         Dim str3 As ZusiCLIProject.FileLibrary.Zusi3.Zusi
         Dim elementenLinks As New List(Of Integer)
         Dim elementenRechts As New List(Of Integer)
@@ -166,6 +164,8 @@ Public Class FormConditionalSigReplace
             End If
         Next
 
+        ' Opened only after the rows are read, so a row that throws leaves no file open.
+        Dim str3f = System.IO.File.OpenRead(txtSt3Open.Text)
         Try
             str3 = ZusiCLIProject.FileLibrary.Zusi3.Zusi.Deserialize(str3f)
         Finally
@@ -200,6 +200,8 @@ Public Class FormConditionalSigReplace
                                             ' lastAnimCount is that last frame's count. Example:
                                             ' counts 3 and 2, match on the second: sum 5, last 2.
                                             Dim lastAnimCount As Integer = 0
+                                            ' Only a signal with the searched model has its cells changed.
+                                            Dim gefunden As Boolean = False
                                             For Each df In sig.Dateilinks
                                                 ' Files are loaded and counted only when a shift or
                                                 ' a remapping is asked for.
@@ -216,7 +218,8 @@ Public Class FormConditionalSigReplace
                                                     animFrameSum += lastAnimCount
                                                 End If
                                                 '2. Signale tauschen
-                                                If df.Datei.Dateiname.ToLower = txtSigSuch.Text.ToLower Then
+                                                If If(df.Datei.Dateiname, "").ToLower = txtSigSuch.Text.ToLower Then
+                                                    gefunden = True
                                                     ' Replace renames only the first matching frame and
                                                     ' drops the old model's count, so the next reader
                                                     ' counts the new model. Add
@@ -242,7 +245,7 @@ Public Class FormConditionalSigReplace
                                                 End If
                                             Next
                                             '1. Animationen einsetzen / verändern
-                                            If numAni.Value <> 0 OrElse animReplaceDictOld.Count > 0 Then
+                                            If gefunden AndAlso (numAni.Value <> 0 OrElse animReplaceDictOld.Count > 0) Then
                                                 ' Cells of the Ersatzsignale are shifted the same
                                                 ' way.
                                                 Dim matrixList = New List(Of ZusiCLIProject.FileLibrary.Zusi3.Strecke.Signal.Matrix)(sig.Matrixzellen)
