@@ -20,7 +20,6 @@ Partial Public Class Form1
 
     Private Sub Button5b_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button5.Click
         Dim dirs As String() = Zusi3.Datei.GetZusiDataDirs
-        Dim exedirs As String() = Zusi3.Datei.GetZusiExeDirs
         Dim zusis As Dictionary(Of String, Zusi3.Zusi) = LoadSt3FromSL(Nothing)
         'Zusi Loaden und Aufbereitung
         Do

@@ -16,7 +16,7 @@ Partial Public Class Form1
             ' caller's dictionaries.
             Dim listeDerStellwerksmodule As New Dictionary(Of String, ZusiSt3AnalyseLoadStellwerke)( buff.Comparer )
             For Each stw As StellwerksListe.Stellwerk In SL.Stellwerke
-                For Each visible As StellwerksListe.Stellwerk.StellwerkVorhanden In stw.Vorhanden
+                For Each vorkommen As StellwerksListe.Stellwerk.StellwerkVorhanden In stw.Vorhanden
                     Dim bauform As StellwerksListe.BauformFeature = SL.GetBauformFeatureByName(stw.Bauform)
                     If Not bauform Is Nothing Then
                         If cond = ConditionMatch.Gr0 AndAlso Not bauform.SupportsGr0 Then Continue For
@@ -26,8 +26,8 @@ Partial Public Class Form1
                         ' variant.
                         If cond = ConditionMatch.Both AndAlso Not bauform.SupportsGr0 And Not bauform.SupportsHp0NebenrotZs1 Then Continue For
 
-                        If Not listeDerStellwerksmodule.ContainsKey(visible.Modul) Then
-                            listeDerStellwerksmodule.Add(visible.Modul, nothing)
+                        If Not listeDerStellwerksmodule.ContainsKey(vorkommen.Modul) Then
+                            listeDerStellwerksmodule.Add(vorkommen.Modul, nothing)
                         End If
                     End If
                 Next
@@ -60,17 +60,17 @@ Partial Public Class Form1
         End If
 
         For Each stw As StellwerksListe.Stellwerk In SL.Stellwerke
-            For Each visible As StellwerksListe.Stellwerk.StellwerkVorhanden In stw.Vorhanden
+            For Each vorkommen As StellwerksListe.Stellwerk.StellwerkVorhanden In stw.Vorhanden
                 Dim bauform As StellwerksListe.BauformFeature = SL.GetBauformFeatureByName(stw.Bauform)
                 If Not bauform Is Nothing Then
                     If cond = ConditionMatch.Gr0 AndAlso Not bauform.SupportsGr0 Then Continue For
                     If cond = ConditionMatch.Nebenrot AndAlso Not bauform.SupportsHp0NebenrotZs1 Then Continue For
                     If cond = ConditionMatch.Both AndAlso Not bauform.SupportsGr0 And Not bauform.SupportsHp0NebenrotZs1 Then Continue For
 
-                    If gList.ContainsKey(visible.Modul) Then
+                    If gList.ContainsKey(vorkommen.Modul) Then
                         'OK
                     Else
-                        Dim modulpfad As String = Datei.TryFindFirstExistingFile(ZusiDataDirs, "/" & visible.Modul)
+                        Dim modulpfad As String = Datei.TryFindFirstExistingFile(ZusiDataDirs, "/" & vorkommen.Modul)
                         Dim Str As Zusi
                         Dim StrStream As Stream = File.OpenRead(modulpfad)
                         Try
@@ -82,19 +82,18 @@ Partial Public Class Form1
 
                         ' Registered before the signals are scanned, so a later Stellwerk in the
                         ' same module takes the ContainsKey branch and is only attached.
-                        gList.Add(visible.Modul, New ZusiSt3AnalyseLoadStellwerke(Str, New List(Of StellwerksListe.Stellwerk)(), New List(Of StellwerksListe.Stellwerk)()))
+                        gList.Add(vorkommen.Modul, New ZusiSt3AnalyseLoadStellwerke(Str, New List(Of StellwerksListe.Stellwerk)(), New List(Of StellwerksListe.Stellwerk)()))
 
-                        Dim SigCache As New List(Of String)()
                         ' Animationen Speichern
                         For Each Strecke As Strecke In Str.Strecken
-                            Dim SignalliÜberfüllt As New List(Of KeyValuePair(Of Int32, Strecke.Signal))()
+                            Dim signalListe As New List(Of KeyValuePair(Of Int32, Strecke.Signal))()
                             For Each Element As Strecke.Element In Strecke.Streckenelemente
                                 If Not Element.BlueDirectionInfo Is Nothing AndAlso
                                     Not Element.BlueDirectionInfo.Signale Is Nothing AndAlso
                                     Element.BlueDirectionInfo.Signale.Length > 0 Then
 
                                     For Each Sig As Strecke.Signal In Element.BlueDirectionInfo.Signale
-                                        SignalliÜberfüllt.Add(New KeyValuePair(Of Int32, Strecke.Signal)(Element.Nummer, Sig))
+                                        signalListe.Add(New KeyValuePair(Of Int32, Strecke.Signal)(Element.Nummer, Sig))
                                     Next
                                 End If
                                 If Not Element.GreenDirectionInfo Is Nothing AndAlso
@@ -102,11 +101,11 @@ Partial Public Class Form1
                                     Element.GreenDirectionInfo.Signale.Length > 0 Then
 
                                     For Each Sig As Strecke.Signal In Element.GreenDirectionInfo.Signale
-                                        SignalliÜberfüllt.Add(New KeyValuePair(Of Int32, Strecke.Signal)(Element.Nummer, Sig))
+                                        signalListe.Add(New KeyValuePair(Of Int32, Strecke.Signal)(Element.Nummer, Sig))
                                     Next
                                 End If
                             Next
-                            For Each KeyVal As KeyValuePair(Of Int32, Strecke.Signal) In SignalliÜberfüllt
+                            For Each KeyVal As KeyValuePair(Of Int32, Strecke.Signal) In signalListe
                                 Dim SignalEnum As Strecke.Signal = KeyVal.Value
                                 If Not SignalEnum.Dateilinks Is Nothing Then 'ignore null
                                     For Each Frame As Strecke.Signal.Frame In SignalEnum.Dateilinks
@@ -114,7 +113,7 @@ Partial Public Class Form1
                                         ' occurrence and skipped. It is neither loaded nor
                                         ' counted.
                                         If Frame.Datei.Dateiname = "" Then
-                                            warnungen.Add(String.Format("Leerer SignalFrame: Signal: {0} Gleis: {1} Modul: {2} Element: {3}", SignalEnum.NameBetriebsstelle, SignalEnum.Signalname, visible.Modul, KeyVal.Key))
+                                            warnungen.Add(String.Format("Leerer SignalFrame: Signal: {0} Gleis: {1} Modul: {2} Element: {3}", SignalEnum.NameBetriebsstelle, SignalEnum.Signalname, vorkommen.Modul, KeyVal.Key))
                                             Continue For
                                         End If
                                         ' buff is shared across all modules, so a file linked from
@@ -142,10 +141,10 @@ Partial Public Class Form1
                         Next
                     End If
 
-                    If Not gList(visible.Modul).datei Is Nothing Then
+                    If Not gList(vorkommen.Modul).datei Is Nothing Then
                         ' A Stellwerk whose Bauform supports both variants is added to both lists.
-                        If bauform.SupportsGr0 Then gList(visible.Modul).gr0stw.Add(stw)
-                        If bauform.SupportsHp0NebenrotZs1 Then gList(visible.Modul).nerstw.Add(stw)
+                        If bauform.SupportsGr0 Then gList(vorkommen.Modul).gr0stw.Add(stw)
+                        If bauform.SupportsHp0NebenrotZs1 Then gList(vorkommen.Modul).nerstw.Add(stw)
                     End If
                 End If
             Next
@@ -225,19 +224,19 @@ Partial Public Class Form1
 
         ' Probleme:
         For Each kvp As KeyValuePair(Of String, ZusiSt3AnalyseLoadStellwerke) In gList
-            Dim avm As String = kvp.Key
+            Dim modulPfad As String = kvp.Key
             Dim analysiertesStellwerksModul As ZusiSt3AnalyseLoadStellwerke = kvp.Value
 
             Dim res As Boolean = False
             If modiGr0 Then
-                Dim signalliste As List(Of Strecke.Signal) = getSignalsFor(analysiertesStellwerksModul.datei, avm, analysiertesStellwerksModul.gr0stw)
-                res = res Or Button45_AdaptStr(ZusiDataDirs, ZusiExeDirs, signalliste, buff, Gr0EinfList)
+                Dim signalliste As List(Of Strecke.Signal) = getSignalsFor(analysiertesStellwerksModul.datei, modulPfad, analysiertesStellwerksModul.gr0stw)
+                res = res Or TauscheSignalmodelle(ZusiDataDirs, ZusiExeDirs, signalliste, buff, Gr0EinfList)
             End If
             If modiRot Then
-                Dim signalliste As List(Of Strecke.Signal) = getSignalsFor(analysiertesStellwerksModul.datei, avm, analysiertesStellwerksModul.nerstw)
+                Dim signalliste As List(Of Strecke.Signal) = getSignalsFor(analysiertesStellwerksModul.datei, modulPfad, analysiertesStellwerksModul.nerstw)
                 ' Or rather than OrElse, so the Nebenrot adaptation still runs when the Gr0 pass
                 ' already reported a change; res is true if either pass changed something.
-                res = res Or Button45_AdaptStr(ZusiDataDirs, ZusiExeDirs, signalliste, buff, RotList)
+                res = res Or TauscheSignalmodelle(ZusiDataDirs, ZusiExeDirs, signalliste, buff, RotList)
             End If
             If res Then
                 For Each Strecke As Strecke In analysiertesStellwerksModul.datei.Strecken
@@ -267,7 +266,7 @@ Partial Public Class Form1
                     Next
                 Next
 EreignisEingefuegt:
-                Dim Dateiname As String = zusiDataDir + "\" + avm
+                Dim Dateiname As String = zusiDataDir + "\" + modulPfad
                 ' The target folder may not exist yet in the first data directory.
                 Directory.CreateDirectory(Path.GetDirectoryName(Dateiname))
 
@@ -278,7 +277,7 @@ EreignisEingefuegt:
                 svnprozess.StartInfo.RedirectStandardOutput = True
                 svnprozess.StartInfo.RedirectStandardError = True
                 svnprozess.StartInfo.FileName = "svn"
-                svnprozess.StartInfo.Arguments = "--xml status """ + avm.Replace("\", "/") + """"
+                svnprozess.StartInfo.Arguments = "--xml status """ + modulPfad.Replace("\", "/") + """"
                 svnprozess.StartInfo.CreateNoWindow = True
                 Try
                     svnprozess.Start()
@@ -307,12 +306,12 @@ EreignisEingefuegt:
                 ' Overwrites any existing file. Encoding.UTF8 writes a byte order mark, and
                 ' Indentation 1 with the default indent character gives one space per nesting
                 ' level.
-                Dim Str3MekXmlAusg As New Xml.XmlTextWriter(Dateiname, System.Text.Encoding.UTF8)
-                Str3MekXmlAusg.Indentation = 1
-                Str3MekXmlAusg.Formatting = Xml.Formatting.Indented
-                analysiertesStellwerksModul.datei.Serialize(Str3MekXmlAusg)
-                Str3MekXmlAusg.Flush()
-                Str3MekXmlAusg.Close()
+                Dim xmlAusgabe As New Xml.XmlTextWriter(Dateiname, System.Text.Encoding.UTF8)
+                xmlAusgabe.Indentation = 1
+                xmlAusgabe.Formatting = Xml.Formatting.Indented
+                analysiertesStellwerksModul.datei.Serialize(xmlAusgabe)
+                xmlAusgabe.Flush()
+                xmlAusgabe.Close()
 
                 Dim msgboxMessage As New List(Of String)()
                 msgboxMessage.Add("Gr0")
@@ -326,9 +325,9 @@ EreignisEingefuegt:
 
                 ' Splits on both separator kinds because the module path from the list may use
                 ' either one.
-                Dim refligr As String() = Dateiname.Split(New String() {"/", "\"}, StringSplitOptions.RemoveEmptyEntries)
+                Dim pfadteile As String() = Dateiname.Split(New String() {"/", "\"}, StringSplitOptions.RemoveEmptyEntries)
                 Dim fname As String = ""
-                If refligr.Length > 0 Then fname = refligr(refligr.Length - 1)
+                If pfadteile.Length > 0 Then fname = pfadteile(pfadteile.Length - 1)
 
                 MessageBox.Show("Im Modul " + fname + " wurde folgendes Angepasst:" & String.Join(";", msgboxMessage.ToArray()), Dateiname, MessageBoxButtons.OK, MessageBoxIcon.Information)
                 ' Waits for the editor to close before the next module is processed, so modules
@@ -346,33 +345,33 @@ EreignisEingefuegt:
     ''' them are returned; otherwise only those whose Stellwerk name is registered for strPfad.
     ''' </summary>
     Private Function getSignalsFor(Str As Zusi, strPfad As String, stwListe As List(Of StellwerksListe.Stellwerk)) As List(Of Strecke.Signal)
-        Dim Omnilist As New List(Of Strecke.Signal)()
+        Dim alleSignale As New List(Of Strecke.Signal)()
         For Each Strecke As Strecke In Str.Strecken
             For Each Element As Strecke.Element In Strecke.Streckenelemente
                 If Not Element.BlueDirectionInfo Is Nothing AndAlso
                     Not Element.BlueDirectionInfo.Signale Is Nothing AndAlso
                     Element.BlueDirectionInfo.Signale.Length > 0 Then
-                    Omnilist.AddRange(Element.BlueDirectionInfo.Signale)
+                    alleSignale.AddRange(Element.BlueDirectionInfo.Signale)
                 End If
                 If Not Element.GreenDirectionInfo Is Nothing AndAlso
                     Not Element.GreenDirectionInfo.Signale Is Nothing AndAlso
                     Element.GreenDirectionInfo.Signale.Length > 0 Then
-                    Omnilist.AddRange(Element.GreenDirectionInfo.Signale)
+                    alleSignale.AddRange(Element.GreenDirectionInfo.Signale)
                 End If
             Next
         Next
 
-        If stwListe Is Nothing Then Return Omnilist
+        If stwListe Is Nothing Then Return alleSignale
 
-        Dim extemp As New StellwerksListe()
-        extemp.Stellwerke = stwListe
-        Dim stwNamen As List(Of String) = extemp.GetAllStwNamesByModule(strPfad)
-        Dim template2 As New List(Of Strecke.Signal)()
-        For Each Sig As Strecke.Signal In Omnilist
+        Dim teilListe As New StellwerksListe()
+        teilListe.Stellwerke = stwListe
+        Dim stwNamen As List(Of String) = teilListe.GetAllStwNamesByModule(strPfad)
+        Dim gefiltert As New List(Of Strecke.Signal)()
+        For Each Sig As Strecke.Signal In alleSignale
             ' List.Contains compares names exactly, including case.
-            If stwNamen.Contains(Sig.Stellwerk) Then template2.Add(Sig)
+            If stwNamen.Contains(Sig.Stellwerk) Then gefiltert.Add(Sig)
         Next
-        Return template2
+        Return gefiltert
     End Function
 
     Private Sub Button7_Click(sender As System.Object, e As System.EventArgs) Handles Button7.Click
@@ -380,8 +379,7 @@ EreignisEingefuegt:
     End Sub
 
     Private Sub Button8_Click(sender As System.Object, e As System.EventArgs) Handles Button8.Click
-        Dim dd() As String = ZusiCLIProject.FileLibrary.Zusi3.Datei.GetZusiDataDirs()
-        ZusiCLIProject.FileLibrary.Zusi3.Datei.GetZusiExeDirs()
+        Dim dd() As String = Datei.GetZusiDataDirs()
         Dim ofd As New OpenFileDialog()
         ofd.InitialDirectory = dd(0)
         ofd.Multiselect = True
@@ -413,7 +411,6 @@ EreignisEingefuegt:
     ''' </summary>
     Private Function LoadSt3FromSL(Optional ByRef SLout As StellwerksListe = Nothing) As Dictionary(Of String, Zusi)
         Dim ZusiDataDirs() As String = Datei.GetZusiDataDirs()
-        Dim ZusiExeDirs() As String = Datei.GetZusiExeDirs()
 
         Dim SLx As New StellwerksListe()
         Dim SLpath As String = Datei.TryFindFirstExistingFile(ZusiDataDirs, "/StellwerkList.xml")
@@ -427,19 +424,19 @@ EreignisEingefuegt:
             End Try
         End If
 
-        Dim SamlList As New Dictionary(Of String, Zusi)(System.StringComparer.InvariantCultureIgnoreCase)
-        Dim nonOptionalModpaths As New List(Of String)()
+        Dim geladeneModule As New Dictionary(Of String, Zusi)(System.StringComparer.InvariantCultureIgnoreCase)
+        Dim abgewaehlteModule As New List(Of String)()
         For Each stw As StellwerksListe.Stellwerk In SLx.Stellwerke
-            For Each stww As StellwerksListe.Stellwerk.StellwerkVorhanden In stw.Vorhanden
-                If SamlList.ContainsKey(stww.Modul) Then Continue For
-                If CheckBox1.Checked AndAlso MessageBox.Show(String.Format("Soll {0} ausgewertet werden?", stww.Modul), "Einzelabfrage", MessageBoxButtons.YesNo) = Windows.Forms.DialogResult.No Then
+            For Each vorkommen As StellwerksListe.Stellwerk.StellwerkVorhanden In stw.Vorhanden
+                If geladeneModule.ContainsKey(vorkommen.Modul) Then Continue For
+                If CheckBox1.Checked AndAlso MessageBox.Show(String.Format("Soll {0} ausgewertet werden?", vorkommen.Modul), "Einzelabfrage", MessageBoxButtons.YesNo) = Windows.Forms.DialogResult.No Then
                     ' The placeholder stops later Stellwerke in the same module from asking again.
                     ' It is removed before returning.
-                    SamlList.Add(stww.Modul, Nothing)
-                    nonOptionalModpaths.Add(stww.Modul)
+                    geladeneModule.Add(vorkommen.Modul, Nothing)
+                    abgewaehlteModule.Add(vorkommen.Modul)
                 Else
                     Dim Str As Zusi
-                    Dim fpath As String = Datei.TryFindFirstExistingFile(ZusiDataDirs, "/" + stww.Modul)
+                    Dim fpath As String = Datei.TryFindFirstExistingFile(ZusiDataDirs, "/" + vorkommen.Modul)
                     Dim StrStream As Stream = File.OpenRead(fpath)
                     Try
                         Str = Zusi.Deserialize(StrStream)
@@ -447,15 +444,15 @@ EreignisEingefuegt:
                         StrStream.Close()
                         StrStream.Dispose()
                     End Try
-                    SamlList.Add(stww.Modul, Str)
+                    geladeneModule.Add(vorkommen.Modul, Str)
                 End If
             Next
         Next
-        For Each nop As String In nonOptionalModpaths
-            SamlList.Remove(nop)
+        For Each modul As String In abgewaehlteModule
+            geladeneModule.Remove(modul)
         Next
         SLout = SLx
-        Return SamlList
+        Return geladeneModule
     End Function
 
 End Class

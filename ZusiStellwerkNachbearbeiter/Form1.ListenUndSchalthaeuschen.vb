@@ -216,7 +216,6 @@ Partial Public Class Form1
                     ' A tile with no links has Verknuepfungen Nothing and is skipped.
                     If Landschaft2.Verknuepfungen IsNot Nothing Then
                         For Each v2 As Zusi3.Landschaft.Verknuepfung In Landschaft2.Verknuepfungen
-                            v2.Datei.Dateiname.Equals("ROUTES\DEUTSCHLAND\32U_0005_0057\000503_005732_DRIBURG\OBJEKTE\SCHALTHAUS_BAHNFUNK\SCHALT-BAHNFUNK.LOD.LS3", StringComparison.InvariantCultureIgnoreCase)
                             If v2.Datei.Dateiname.Equals("RAILWAYOBJECTS\DEUTSCHLAND\SCHALTHAEUSER\SH_FT8_F_INN.LOD.LS3", StringComparison.InvariantCultureIgnoreCase) OrElse _
                             v2.Datei.Dateiname.Equals("ROUTES\DEUTSCHLAND\32U_0005_0057\000498_005723_NEUENHEERSE\OBJEKTE\SCHALTHAUS\SCHALTHAUS.LOD.LS3", StringComparison.InvariantCultureIgnoreCase) Then
                                 Dim sHaus As New Zusi3.Location
@@ -283,18 +282,18 @@ Partial Public Class Form1
 
     Private Sub Button5_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
 
-        Dim Module_1 As String() = Zusi3.Datei.GetZusiDataDirs
-        Dim ModuleEXE As String() = Zusi3.Datei.GetZusiExeDirs
+        Dim datenVerzeichnisse As String() = Zusi3.Datei.GetZusiDataDirs
+        Dim exeVerzeichnisse As String() = Zusi3.Datei.GetZusiExeDirs
 
         ' Output files go under the first data directory.
-        Dim ziel As String = Module_1(0)
-        Dim sp As New StellwerksListe
-        Dim spPath As String = Zusi3.Datei.TryFindFirstExistingFile(Module_1, "/StellwerkList.xml")
-        ' When the list file is missing, sp stays the empty list created above.
-        If File.Exists(spPath) Then
-            Dim s As Stream = File.OpenRead(spPath)
+        Dim ziel As String = datenVerzeichnisse(0)
+        Dim liste As New StellwerksListe
+        Dim listenPfad As String = Zusi3.Datei.TryFindFirstExistingFile(datenVerzeichnisse, "/StellwerkList.xml")
+        ' When the list file is missing, liste stays the empty list created above.
+        If File.Exists(listenPfad) Then
+            Dim s As Stream = File.OpenRead(listenPfad)
             Try
-                sp = StellwerksListe.Deserialize(s)
+                liste = StellwerksListe.Deserialize(s)
             Finally
                 s.Close()
                 s.Dispose()
@@ -304,13 +303,13 @@ Partial Public Class Form1
         ' interlocking files.
         Dim buff As New Dictionary(Of String, Zusi)(System.StringComparer.InvariantCultureIgnoreCase)
 
-        Dim ws As New Dictionary(Of String, ZusiSt3AnalyseLoadStellwerke)(System.StringComparer.InvariantCultureIgnoreCase)
+        Dim stellwerksModule As New Dictionary(Of String, ZusiSt3AnalyseLoadStellwerke)(System.StringComparer.InvariantCultureIgnoreCase)
 
-        LoadStellwerke(Module_1, ModuleEXE, sp, buff, ws, ConditionMatch.Always)
+        LoadStellwerke(datenVerzeichnisse, exeVerzeichnisse, liste, buff, stellwerksModule, ConditionMatch.Always)
 
         Dim signalSchalthaeuschenAbstaende As New System.Collections.Generic.Dictionary(Of Strecke.Signal, Single)
 
-        For Each KVP As KeyValuePair(Of String, ZusiSt3AnalyseLoadStellwerke) In ws
+        For Each KVP As KeyValuePair(Of String, ZusiSt3AnalyseLoadStellwerke) In stellwerksModule
             Dim Key As String = KVP.Key
             Dim Value As ZusiSt3AnalyseLoadStellwerke = KVP.Value
 
@@ -319,7 +318,7 @@ Partial Public Class Form1
 
             result = 0
 
-            CreateSchalthaeuschenAbstaende(Value.datei, Module_1, buff, signalSchalthaeuschenAbstaende)
+            CreateSchalthaeuschenAbstaende(Value.datei, datenVerzeichnisse, buff, signalSchalthaeuschenAbstaende)
 
             If result Then
                 Directory.CreateDirectory(Path.GetDirectoryName(ziel & "\" & Key))
@@ -359,7 +358,7 @@ Partial Public Class Form1
                 If Pfadteile.Length > 0 Then msg = Pfadteile(Pfadteile.Length - 1)
                 MessageBox.Show("Im Modul " & msg & " wurde folgendes Angepasst:" & String.Join(";", Modify.ToArray), filePath, MessageBoxButtons.OK, MessageBoxIcon.Information)
 
-                Dim editorPfad As String = Zusi3.Datei.TryFindFirstExistingFile(ModuleEXE, "/Zusi3DEditor.exe")
+                Dim editorPfad As String = Zusi3.Datei.TryFindFirstExistingFile(exeVerzeichnisse, "/Zusi3DEditor.exe")
                 ' WaitForExit blocks this form until the editor closes, so the files open one
                 ' after another.
                 Dim proc As Process = Process.Start(editorPfad, """" & filePath & """")
@@ -375,7 +374,7 @@ Partial Public Class Form1
         Dim Bl As Integer = 0
         Dim BlF As Integer = 0
 
-        Dim Sonnstige As New Generic.List(Of String)
+        Dim Sonstige As New Generic.List(Of String)
 
         For Each kvp As KeyValuePair(Of Strecke.Signal, Single) In signalSchalthaeuschenAbstaende
             ' Only signals of type 10 are counted. Names containing "Sbk" go to Zbk when under 250
@@ -386,12 +385,11 @@ Partial Public Class Form1
                     If kvp.Value < 250 Then
                         Zbk = Zbk + 1
                     Else
-                        Dim S As Single = kvp.Value
                         Sbk = Sbk + 1
                     End If
                 Else
-                    If Not Sonnstige.Contains(kvp.Key.NameBetriebsstelle) Then
-                        Sonnstige.Add(kvp.Key.NameBetriebsstelle)
+                    If Not Sonstige.Contains(kvp.Key.NameBetriebsstelle) Then
+                        Sonstige.Add(kvp.Key.NameBetriebsstelle)
                     End If
                     If kvp.Value < 250 Then
                         Bl = Bl + 1

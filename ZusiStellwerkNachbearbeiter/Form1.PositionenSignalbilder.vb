@@ -5,7 +5,6 @@ Partial Public Class Form1
 
     Private Sub Button10_Click(sender As Object, e As EventArgs) Handles Button10.Click
         Dim ZusiDataDirs() As String = Datei.GetZusiDataDirs()
-        Dim ZusiExeDirs() As String = Datei.GetZusiExeDirs()
 
         ' The list file is written to the first data directory.
         Dim path As String = ZusiDataDirs(0)
@@ -21,8 +20,8 @@ Partial Public Class Form1
             count = buff.Count
             ' Iterates over a copy because Load receives buff and the loop expects it to grow;
             ' adding entries while enumerating the dictionary itself would throw.
-            For Each sig In New List(Of Zusi)(buff.Values)
-                For Each Strecke In sig.Strecken
+            For Each modul In New List(Of Zusi)(buff.Values)
+                For Each Strecke In modul.Strecken
                     If Strecke.Fahrstrassen IsNot Nothing Then
                         For Each fs In Strecke.Fahrstrassen
                             Try
@@ -41,60 +40,60 @@ Partial Public Class Form1
             Next
         Loop While count <> buff.Count
 
-        Dim zs3s As New List(Of StellwerksListe.Stellwerk.StellwerkLocation)
+        Dim positionen As New List(Of StellwerksListe.Stellwerk.StellwerkLocation)
         For Each Stellwerk In liste.Stellwerke
-            For Each sig In Stellwerk.Vorhanden
+            For Each vorkommen In Stellwerk.Vorhanden
                 Dim zs3 As Zusi = Nothing
-                If buff.TryGetValue(sig.Modul, zs3) Then
+                If buff.TryGetValue(vorkommen.Modul, zs3) Then
                     If zs3.Strecken(0).Standorte Is Nothing Then
-                        sig.Modul = sig.Modul
+                        vorkommen.Modul = vorkommen.Modul
                     Else
                         Dim s = zs3.Strecken(0).Standorte
                         For Each standort In s
                             standort = standort
                             standort.Name = If(standort.Name, "")
-                            Dim stellwerk_ As StellwerksListe.Stellwerk.StellwerkLocation = Nothing
+                            Dim blickpunktPosition As StellwerksListe.Stellwerk.StellwerkLocation = Nothing
 
                             If standort.Name.ToLower.StartsWith("Fdl ".ToLower) Then
-                                stellwerk_ = New StellwerksListe.Stellwerk.StellwerkLocation
+                                blickpunktPosition = New StellwerksListe.Stellwerk.StellwerkLocation
                             End If
                             If standort.Name.ToLower.StartsWith("Stellwerk ".ToLower) Then
-                                stellwerk_ = New StellwerksListe.Stellwerk.StellwerkLocation
+                                blickpunktPosition = New StellwerksListe.Stellwerk.StellwerkLocation
                             End If
                             If standort.Name.ToLower.StartsWith("Stw ".ToLower) Then
-                                stellwerk_ = New StellwerksListe.Stellwerk.StellwerkLocation
+                                blickpunktPosition = New StellwerksListe.Stellwerk.StellwerkLocation
                             End If
                             If standort.Name.ToLower.Contains("vom Stellwerk ".ToLower) Then
-                                stellwerk_ = New StellwerksListe.Stellwerk.StellwerkLocation
+                                blickpunktPosition = New StellwerksListe.Stellwerk.StellwerkLocation
                             End If
                             If standort.Name.ToLower.Contains("aus Stellwerk ".ToLower) Then
-                                stellwerk_ = New StellwerksListe.Stellwerk.StellwerkLocation
+                                blickpunktPosition = New StellwerksListe.Stellwerk.StellwerkLocation
                             End If
                             If standort.Name.ToLower.StartsWith("am Stellwerk ".ToLower) Then
-                                stellwerk_ = New StellwerksListe.Stellwerk.StellwerkLocation
+                                blickpunktPosition = New StellwerksListe.Stellwerk.StellwerkLocation
                             End If
 
                             ' AndAlso binds tighter than OrElse, so each name test applies only
                             ' when nothing matched above. A match ends the scan of this module's
                             ' remaining viewpoints.
-                            If stellwerk_ Is Nothing AndAlso standort.Name.ToLower.Contains("bei Stellwerk ".ToLower) OrElse stellwerk_ Is Nothing AndAlso standort.Name.ToLower.Contains("am Stellwerk ".ToLower) Then
+                            If blickpunktPosition Is Nothing AndAlso standort.Name.ToLower.Contains("bei Stellwerk ".ToLower) OrElse blickpunktPosition Is Nothing AndAlso standort.Name.ToLower.Contains("am Stellwerk ".ToLower) Then
                                 Exit For
                             End If
-                            If stellwerk_ Is Nothing AndAlso (standort.Name.ToLower.ToLower.Contains("Fdl ".ToLower) Or standort.Name.ToLower.ToLower.Contains("Stellwerk ".ToLower)) Then
-                                stellwerk_ = stellwerk_
+                            If blickpunktPosition Is Nothing AndAlso (standort.Name.ToLower.ToLower.Contains("Fdl ".ToLower) Or standort.Name.ToLower.ToLower.Contains("Stellwerk ".ToLower)) Then
+                                blickpunktPosition = blickpunktPosition
                             End If
-                            If stellwerk_ IsNot Nothing Then
-                                stellwerk_.Typ = StellwerksListe.Stellwerk.StellwerkLocation.StellwerksLocationTyp.Blickpunkt
-                                stellwerk_.Modul = sig.Modul
-                                stellwerk_.Name = standort.Name
+                            If blickpunktPosition IsNot Nothing Then
+                                blickpunktPosition.Typ = StellwerksListe.Stellwerk.StellwerkLocation.StellwerksLocationTyp.Blickpunkt
+                                blickpunktPosition.Modul = vorkommen.Modul
+                                blickpunktPosition.Name = standort.Name
                                 ' Module-local viewpoint position plus the module's UTM origin,
                                 ' e.g. local 120 with origin 5000 gives 5120.
-                                stellwerk_.X = standort.Location.X + zs3.Strecken(0).UTMPoint.ToLocation.X
-                                stellwerk_.Y = standort.Location.Y + zs3.Strecken(0).UTMPoint.ToLocation.Y
-                                stellwerk_.Z = standort.Location.Z + zs3.Strecken(0).UTMPoint.ToLocation.Z
-                                stellwerk_.UTM_Zone = zs3.Strecken(0).UTMPoint.Zone
-                                stellwerk_.UTM_Zone2 = zs3.Strecken(0).UTMPoint.Zone2
-                                zs3s.Add(stellwerk_)
+                                blickpunktPosition.X = standort.Location.X + zs3.Strecken(0).UTMPoint.ToLocation.X
+                                blickpunktPosition.Y = standort.Location.Y + zs3.Strecken(0).UTMPoint.ToLocation.Y
+                                blickpunktPosition.Z = standort.Location.Z + zs3.Strecken(0).UTMPoint.ToLocation.Z
+                                blickpunktPosition.UTM_Zone = zs3.Strecken(0).UTMPoint.Zone
+                                blickpunktPosition.UTM_Zone2 = zs3.Strecken(0).UTMPoint.Zone2
+                                positionen.Add(blickpunktPosition)
                             End If
                         Next
                     End If
@@ -135,30 +134,30 @@ Partial Public Class Form1
                             ' A linked landscape without links adds nothing.
                             If landschaft.Verknuepfungen Is Nothing Then Continue For
                             For Each verkn_ In landschaft.Verknuepfungen
-                                Dim stellwerk__ As StellwerksListe.Stellwerk.StellwerkLocation = Nothing
+                                Dim linkPosition As StellwerksListe.Stellwerk.StellwerkLocation = Nothing
                                 ' Scenery links whose file name contains "Stellwerk" or "Stw"
                                 ' become LsLink positions.
                                 If verkn_.Datei.NameOnly.ToLower.Contains("Stellwerk".ToLower) Then
-                                    stellwerk__ = New StellwerksListe.Stellwerk.StellwerkLocation
+                                    linkPosition = New StellwerksListe.Stellwerk.StellwerkLocation
                                 End If
                                 ' "Bestwig" is removed first because "bestwig" contains "stw" and
                                 ' would otherwise mark every such file.
                                 If verkn_.Datei.NameOnly.ToLower.Replace("Bestwig".ToLower, "").Contains("Stw".ToLower) Then
-                                    stellwerk__ = New StellwerksListe.Stellwerk.StellwerkLocation
+                                    linkPosition = New StellwerksListe.Stellwerk.StellwerkLocation
                                 End If
 
-                                If stellwerk__ IsNot Nothing Then
-                                    stellwerk__.Typ = StellwerksListe.Stellwerk.StellwerkLocation.StellwerksLocationTyp.LsLink
-                                    stellwerk__.Modul = sig.Modul
-                                    stellwerk__.Name = verkn_.Datei.NameOnly
+                                If linkPosition IsNot Nothing Then
+                                    linkPosition.Typ = StellwerksListe.Stellwerk.StellwerkLocation.StellwerksLocationTyp.LsLink
+                                    linkPosition.Modul = vorkommen.Modul
+                                    linkPosition.Name = verkn_.Datei.NameOnly
                                     ' Nested position = inner offset + outer link offset + module
                                     ' origin, e.g. 10 + 200 + 5000 gives 5210.
-                                    stellwerk__.X = verkn_.Location.X + verkn.Location.X + zs3.Strecken(0).UTMPoint.ToLocation.X
-                                    stellwerk__.Y = verkn_.Location.Y + verkn.Location.Y + zs3.Strecken(0).UTMPoint.ToLocation.Y
-                                    stellwerk__.Z = verkn_.Location.Z + verkn.Location.Z + zs3.Strecken(0).UTMPoint.ToLocation.Z
-                                    stellwerk__.UTM_Zone = zs3.Strecken(0).UTMPoint.Zone
-                                    stellwerk__.UTM_Zone2 = zs3.Strecken(0).UTMPoint.Zone2
-                                    zs3s.Add(stellwerk__)
+                                    linkPosition.X = verkn_.Location.X + verkn.Location.X + zs3.Strecken(0).UTMPoint.ToLocation.X
+                                    linkPosition.Y = verkn_.Location.Y + verkn.Location.Y + zs3.Strecken(0).UTMPoint.ToLocation.Y
+                                    linkPosition.Z = verkn_.Location.Z + verkn.Location.Z + zs3.Strecken(0).UTMPoint.ToLocation.Z
+                                    linkPosition.UTM_Zone = zs3.Strecken(0).UTMPoint.Zone
+                                    linkPosition.UTM_Zone2 = zs3.Strecken(0).UTMPoint.Zone2
+                                    positionen.Add(linkPosition)
                                 End If
                             Next
                         End If
@@ -187,7 +186,7 @@ Partial Public Class Form1
         ' A position counts as known if any list entry has the same type, the same case-sensitive
         ' name and the same module ignoring case. New positions go into the placeholder, which is
         ' itself in liste.Stellwerke, so duplicates within this batch are also added once.
-        For Each zStlLoc In zs3s
+        For Each zStlLoc In positionen
             For Each stellwerk In liste.Stellwerke
                 If stellwerk.StellwerkLocations IsNot Nothing Then
                     For Each eStlLoc In stellwerk.StellwerkLocations
@@ -217,16 +216,16 @@ BNext:
         MessageBox.Show(String.Format("{0} neue Positionen aufgesammelt", i), "Fertig!", MessageBoxButtons.OK, MessageBoxIcon.Information)
     End Sub
     ''' <summary>
-    ''' Swaps every signal file link whose name is a key in searchstring for the mapped file. Each
+    ''' Swaps every signal file link whose name is a key in ersetzungen for the mapped file. Each
     ''' matrix row is then resized to the new animation count. Returns True once any link was
     ''' swapped.
     ''' </summary>
-    Private Function Button45_AdaptStr(ByVal ZusiDataDirs() As String, ByVal ZusiExeDirs() As String, ByVal sigs As List(Of Strecke.Signal), ByVal buff As Dictionary(Of String, Zusi), ByVal searchstring As Dictionary(Of String, String)) As Boolean
-        Dim sehend As Boolean = False
+    Private Function TauscheSignalmodelle(ByVal ZusiDataDirs() As String, ByVal ZusiExeDirs() As String, ByVal sigs As List(Of Strecke.Signal), ByVal buff As Dictionary(Of String, Zusi), ByVal ersetzungen As Dictionary(Of String, String)) As Boolean
+        Dim getauscht As Boolean = False
         Dim gefragt As Boolean = False
         For Each sig In sigs
             If sig.Dateilinks IsNot Nothing Then
-                Dim ausgang As New List(Of Integer)
+                Dim zsSpalten As New List(Of Integer)
                 Dim names As New List(Of String)
                 For Each lin In sig.Dateilinks
                     ' A link without animations still takes one slot in names.
@@ -238,20 +237,20 @@ BNext:
                 Next
                 ' Indices of the Zs1, Zs7 and Zs8 entries, taken before any file is swapped.
                 Dim i As Integer = -1
-                For Each streinghg In names
+                For Each animationsName In names
                     i += 1
-                    If streinghg = "Zs1" Then
-                        ausgang.Add(i)
+                    If animationsName = "Zs1" Then
+                        zsSpalten.Add(i)
                     End If
-                    If streinghg = "Zs7" Then
-                        ausgang.Add(i)
+                    If animationsName = "Zs7" Then
+                        zsSpalten.Add(i)
                     End If
-                    If streinghg = "Zs8" Then
-                        ausgang.Add(i)
+                    If animationsName = "Zs8" Then
+                        zsSpalten.Add(i)
                     End If
                 Next
                 For Each dl As Strecke.Signal.Frame In sig.Dateilinks
-                    If searchstring.ContainsKey(If(dl.Datei.Dateiname, "")) Then
+                    If ersetzungen.ContainsKey(If(dl.Datei.Dateiname, "")) Then
                         ' This link's columns start at breakOnIndex.
                         Dim breakOnIndex As Integer = sig.CountAnimationenBefore(dl)
                         ' Rows of the substitute signals are resized too. A missing substitute
@@ -262,16 +261,16 @@ BNext:
                             Matrixzellen.AddRange(e.Matrixzellen)
                         Next
                         Dim ffoutcount As Integer = dl.AnimationenCount
-                        dl.Datei.Dateiname = searchstring(dl.Datei.Dateiname)
+                        dl.Datei.Dateiname = ersetzungen(dl.Datei.Dateiname)
                         dl.Datei.Content = Nothing
                         dl.Datei.Load(ZusiDataDirs, buff)
                         dl.RefreshAnimationen()
-                        sehend = True
+                        getauscht = True
                         Dim newoutcount As Integer = dl.AnimationenCount
                         ' failed marks a row that lights any Zs1, Zs7 or Zs8 column.
                         For Each mat In Matrixzellen
                             Dim failed As Boolean = False
-                            For Each a In ausgang
+                            For Each a In zsSpalten
                                 If mat.Signalbild.Length > a Then
                                     failed = failed Or mat.Signalbild(a)
                                 End If
@@ -311,11 +310,11 @@ BNext:
                                         If ev.Er = 39 Or ev.Er = 40 Then
                                             ev.Er = ev.Er
                                         End If
-                                        ' names and ausgang describe the old layout while
+                                        ' names and zsSpalten describe the old layout while
                                         ' Signalbild is already the new one, so an index past
                                         ' breakOnIndex is shifted by newoutcount - ffoutcount
                                         ' before reading it.
-                                        If ev.Er = 28 AndAlso ausgang.Count > 0 AndAlso (names(ausgang(0)) = "Zs1" Or names(ausgang(0)) = "Zs7") AndAlso (ausgang(0) <= breakOnIndex AndAlso mat.Signalbild(ausgang(0)) OrElse ausgang(0) > breakOnIndex AndAlso mat.Signalbild(ausgang(0) + newoutcount - ffoutcount)) Then
+                                        If ev.Er = 28 AndAlso zsSpalten.Count > 0 AndAlso (names(zsSpalten(0)) = "Zs1" Or names(zsSpalten(0)) = "Zs7") AndAlso (zsSpalten(0) <= breakOnIndex AndAlso mat.Signalbild(zsSpalten(0)) OrElse zsSpalten(0) > breakOnIndex AndAlso mat.Signalbild(zsSpalten(0) + newoutcount - ffoutcount)) Then
                                             ev.Er = ev.Er
                                             sig.Signalname = sig.Signalname
                                             sig.NameBetriebsstelle = sig.NameBetriebsstelle
@@ -371,10 +370,10 @@ BNext:
                                                 ' a copy that replaces the array once all events are
                                                 ' processed.
                                                 If newevents Is Nothing Then newevents = New List(Of Strecke.Event)(mat.Ereignisse)
-                                                Dim neweev As New Strecke.Event
-                                                neweev.Er = 19
-                                                neweev.Beschr = String.Format("{0}: SignalbildWertErhöht: {1}, Beschr: {2}, Alter Wert: {3}", My.Application.Info.ProductName, ev.Er, ev.Beschr, wert)
-                                                newevents.Add(neweev)
+                                                Dim neuesEreignis As New Strecke.Event
+                                                neuesEreignis.Er = 19
+                                                neuesEreignis.Beschr = String.Format("{0}: SignalbildWertErhöht: {1}, Beschr: {2}, Alter Wert: {3}", My.Application.Info.ProductName, ev.Er, ev.Beschr, wert)
+                                                newevents.Add(neuesEreignis)
                                             End If
                                         End If
                                     Next
@@ -389,7 +388,7 @@ BNext:
                 Next
             End If
         Next
-        Return sehend
+        Return getauscht
     End Function
 
 End Class

@@ -182,7 +182,6 @@ Partial Public Class Form1
                 End If
 
                 If corrected_label_INVERSE.Count > 0 Then
-                    Dim allMiss = String.Join("", corrected_label_INVERSE.ToArray)
                     stupid.Add(New KeyValuePair(Of String(), KeyValuePair(Of Integer, FileLibrary.Zusi3.Strecke.Signal))(labels.ToArray, sig))
                 End If
 

@@ -222,7 +222,7 @@ Partial Public Class Form1
                 Me.Kategorie = Kategorie
                 Me.SupportsGr0 = SupportsGr0
                 Me.SupportsHp0NebenrotZs1 = SupportsHp0NebenrotZs1
-                Me.MaxKabellaenge = CSng(MaxKabellaenge)
+                Me.MaxKabellaenge = MaxKabellaenge
             End Sub
         End Class
 

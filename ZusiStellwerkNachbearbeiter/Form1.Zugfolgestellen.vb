@@ -6,7 +6,6 @@ Partial Public Class Form1
 
     Private Sub ErmittleZwischenablageJSReplaceAnweisung()
         Dim vZusiDataDirs = Datei.GetZusiDataDirs
-        Dim vZusiExeDirs = Datei.GetZusiExeDirs
 
         Dim vStellwerkLib As Form1.StellwerksListe = Nothing
         Dim dcZusi = LoadSt3FromSL(vStellwerkLib)
@@ -336,7 +335,8 @@ Partial Public Class Form1
 
     ''' <summary>
     ''' This is a case-sensitive prefix test. "Bk " needs the trailing space, so a name like "Bkx"
-    ''' is not a block. Every name rejected here is recorded once in dl as a side effect.
+    ''' is not a block. Every name rejected here is recorded once in keineBlockstellen as a side
+    ''' effect.
     ''' </summary>
     Private Function IsBlockstelle(ByVal bstName As String) As Boolean
         If bstName = "" Then Return False
@@ -346,41 +346,41 @@ Partial Public Class Form1
         If bstName.StartsWith("Bk ") Then Return True
         If bstName.StartsWith("Block") Then Return True
 
-        If dl Is Nothing Then dl = New List(Of String)
-        If Not dl.Contains(bstName) Then
-            dl.Add(bstName)
+        If keineBlockstellen Is Nothing Then keineBlockstellen = New List(Of String)
+        If Not keineBlockstellen.Contains(bstName) Then
+            keineBlockstellen.Add(bstName)
         End If
         Return False
     End Function
 
     ''' <summary>
     ''' This walks recursively through block signals until non-block station names are reached and
-    ''' collects those names in g1. A block signal with no entry in dodi is listed as outside the
-    ''' area.
+    ''' collects those names in namen. A block signal with no entry in alleFahrstrassen is listed
+    ''' as outside the area.
     ''' </summary>
-    Private Sub kvpObserver(ByVal g1 As List(Of String), ByVal itr As List(Of Zusi3.Strecke.ElementInfo), ByVal dodi As Dictionary(Of Zusi3.Strecke.ElementInfo, List(Of Zusi3.Strecke.ElementInfo)))
-        For Each enm In itr
-            If enm.Signale Is Nothing OrElse enm.Signale.Length = 0 Then Continue For
-            If enm.Signale(0).NameBetriebsstelle = "" Then Continue For
+    Private Sub kvpObserver(ByVal namen As List(Of String), ByVal ziele As List(Of Zusi3.Strecke.ElementInfo), ByVal alleFahrstrassen As Dictionary(Of Zusi3.Strecke.ElementInfo, List(Of Zusi3.Strecke.ElementInfo)))
+        For Each ziel In ziele
+            If ziel.Signale Is Nothing OrElse ziel.Signale.Length = 0 Then Continue For
+            If ziel.Signale(0).NameBetriebsstelle = "" Then Continue For
 
-            ' Station names already collected are skipped, so each name appears once in g1.
-            If g1.Contains(enm.Signale(0).NameBetriebsstelle) Then Continue For
+            ' Station names already collected are skipped, so each name appears once in namen.
+            If namen.Contains(ziel.Signale(0).NameBetriebsstelle) Then Continue For
 
-            If Not IsBlockstelle(enm.Signale(0).NameBetriebsstelle) Then
-                If dl Is Nothing Then dl = New List(Of String)
-                If Not dl.Contains(enm.Signale(0).NameBetriebsstelle) Then
-                    dl.Add(enm.Signale(0).NameBetriebsstelle)
+            If Not IsBlockstelle(ziel.Signale(0).NameBetriebsstelle) Then
+                If keineBlockstellen Is Nothing Then keineBlockstellen = New List(Of String)
+                If Not keineBlockstellen.Contains(ziel.Signale(0).NameBetriebsstelle) Then
+                    keineBlockstellen.Add(ziel.Signale(0).NameBetriebsstelle)
                 End If
-                g1.Add(enm.Signale(0).NameBetriebsstelle)
+                namen.Add(ziel.Signale(0).NameBetriebsstelle)
                 Continue For
             End If
-            If Not dodi.ContainsKey(enm) Then
-                g1.Add("<Außerhalb des Bereiches> (" & enm.Signale(0).NameBetriebsstelle & ")")
+            If Not alleFahrstrassen.ContainsKey(ziel) Then
+                namen.Add("<Außerhalb des Bereiches> (" & ziel.Signale(0).NameBetriebsstelle & ")")
                 Continue For
             End If
 
-            Dim itr1 = dodi(enm)
-            kvpObserver(g1, itr1, dodi)
+            Dim weitereZiele = alleFahrstrassen(ziel)
+            kvpObserver(namen, weitereZiele, alleFahrstrassen)
         Next
     End Sub
 
@@ -389,14 +389,14 @@ Partial Public Class Form1
     ''' end: no signal, no station name, or a block signal with no outgoing route. It is added at
     ''' most once.
     ''' </summary>
-    Private Sub kvpObserver2(ByVal zmstZiele As List(Of Zusi3.Strecke.ElementInfo), ByVal itr As List(Of Zusi3.Strecke.ElementInfo), ByVal AlleFahrstrassen As Dictionary(Of Zusi3.Strecke.ElementInfo, List(Of Zusi3.Strecke.ElementInfo)))
-        For Each enm In itr
-            If enm.Signale Is Nothing OrElse enm.Signale.Length = 0 Then
+    Private Sub kvpObserver2(ByVal zmstZiele As List(Of Zusi3.Strecke.ElementInfo), ByVal ziele As List(Of Zusi3.Strecke.ElementInfo), ByVal AlleFahrstrassen As Dictionary(Of Zusi3.Strecke.ElementInfo, List(Of Zusi3.Strecke.ElementInfo)))
+        For Each ziel In ziele
+            If ziel.Signale Is Nothing OrElse ziel.Signale.Length = 0 Then
                 If zmstZiele.Contains(Nothing) Then Continue For
                 zmstZiele.Add(Nothing)
                 Continue For
             End If
-            If enm.Signale(0).NameBetriebsstelle = "" Then
+            If ziel.Signale(0).NameBetriebsstelle = "" Then
                 If zmstZiele.Contains(Nothing) Then Continue For
                 zmstZiele.Add(Nothing)
                 Continue For
@@ -404,26 +404,26 @@ Partial Public Class Form1
 
             ' Only non-block elements are ever added, so this check dedups stations and does not
             ' mark visited blocks.
-            If zmstZiele.Contains(enm) Then
+            If zmstZiele.Contains(ziel) Then
                 Continue For
             End If
 
-            If Not IsBlockstelle(enm.Signale(0).NameBetriebsstelle) Then
-                If dl Is Nothing Then dl = New List(Of String)
-                If Not dl.Contains(enm.Signale(0).NameBetriebsstelle) Then
-                    dl.Add(enm.Signale(0).NameBetriebsstelle)
+            If Not IsBlockstelle(ziel.Signale(0).NameBetriebsstelle) Then
+                If keineBlockstellen Is Nothing Then keineBlockstellen = New List(Of String)
+                If Not keineBlockstellen.Contains(ziel.Signale(0).NameBetriebsstelle) Then
+                    keineBlockstellen.Add(ziel.Signale(0).NameBetriebsstelle)
                 End If
-                zmstZiele.Add(enm)
+                zmstZiele.Add(ziel)
                 Continue For
             End If
-            If Not AlleFahrstrassen.ContainsKey(enm) Then
+            If Not AlleFahrstrassen.ContainsKey(ziel) Then
                 If zmstZiele.Contains(Nothing) Then Continue For
                 zmstZiele.Add(Nothing)
                 Continue For
             End If
 
-            Dim itr1 = AlleFahrstrassen(enm)
-            kvpObserver2(zmstZiele, itr1, AlleFahrstrassen)
+            Dim weitereZiele = AlleFahrstrassen(ziel)
+            kvpObserver2(zmstZiele, weitereZiele, AlleFahrstrassen)
         Next
     End Sub
 

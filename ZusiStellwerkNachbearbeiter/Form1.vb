@@ -4,36 +4,36 @@ Imports System.IO
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    Dim dl As List(Of String)
+    Dim keineBlockstellen As List(Of String)
 
     Public Sub New()
         InitializeComponent()
     End Sub
 
     Private Sub Button1_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Button1.Click
-        Dim fz As String
-        Dim findcr As String
+        Dim inhalt As String
+        Dim contentRoutesPfad As String
         Dim DirList As String() = Datei.GetZusiDataDirs()
         ' Entries in content_Routes.txt carry a data directory prefix; removing every known data
         ' directory leaves paths relative to whichever directory holds the file.
-        findcr = Datei.TryFindFirstExistingFile(DirList, "/content_Routes.txt")
-        If File.Exists(findcr) Then
-            fz = File.ReadAllText(findcr)
-            For Each Richtung As String In DirList
-                fz = fz.Replace(Richtung, "")
+        contentRoutesPfad = Datei.TryFindFirstExistingFile(DirList, "/content_Routes.txt")
+        If File.Exists(contentRoutesPfad) Then
+            inhalt = File.ReadAllText(contentRoutesPfad)
+            For Each verzeichnis As String In DirList
+                inhalt = inhalt.Replace(verzeichnis, "")
             Next
             ' Only lines ending in .st3 are used later, so other entries in the content list are
             ' ignored there.
-            SammleStellwerke(fz.Split({System.Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries))
+            SammleStellwerke(inhalt.Split({System.Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries))
         Else
             Dim l As New List(Of String)
 
-            For Each richtung As String In DirList
+            For Each verzeichnis As String In DirList
                 Try
                     ' Scans every data directory, but a module present in several of them is
                     ' listed once, since the relative path is the key.
-                    For Each istr As String In IO.Directory.GetFiles(richtung + "\Routes", "*.st3", IO.SearchOption.AllDirectories)
-                        istr = istr.Replace(richtung, "")
+                    For Each istr As String In IO.Directory.GetFiles(verzeichnis + "\Routes", "*.st3", IO.SearchOption.AllDirectories)
+                        istr = istr.Replace(verzeichnis, "")
                         If Not l.Contains(istr) Then
                             l.Add(istr)
                         End If
@@ -49,13 +49,12 @@ Partial Public Class Form1
 
     End Sub
 
-    Private Sub SammleStellwerke(ByVal s32 As String())
-        Dim studi As String
+    Private Sub SammleStellwerke(ByVal modulPfade As String())
+        Dim datenVerzeichnis As String
         Dim DirList As String() = Datei.GetZusiDataDirs()
-        Dim ExeList As String() = Datei.GetZusiExeDirs()
         ' Results are always written to the first data directory, even if the list was read from a
         ' later one.
-        studi = DirList(0)
+        datenVerzeichnis = DirList(0)
         Dim sl As New StellwerksListe
         Dim fssl As String = Datei.TryFindFirstExistingFile(DirList, "/StellwerkList.xml")
         If File.Exists(fssl) Then
@@ -88,7 +87,7 @@ Partial Public Class Form1
         For Each s As StellwerksListe.Stellwerk In sl.Stellwerke
             iv += s.Vorhanden.Count
         Next
-        For Each istr As String In s32
+        For Each istr As String In modulPfade
             ' Leading separators are stripped because the path is later prefixed with "/" and
             ' matched against module paths stored without one.
             While istr.StartsWith(Path.DirectorySeparatorChar) Or istr.StartsWith(Path.AltDirectorySeparatorChar)
@@ -178,7 +177,7 @@ Partial Public Class Form1
 
 
         ' Overwrites any StellwerkList.xml in the first data directory with the merged list.
-        Dim st As New System.Xml.XmlTextWriter(studi + "/StellwerkList.xml", System.Text.Encoding.UTF8)
+        Dim st As New System.Xml.XmlTextWriter(datenVerzeichnis + "/StellwerkList.xml", System.Text.Encoding.UTF8)
         st.Formatting = System.Xml.Formatting.Indented
         st.Indentation = 2
         Try
@@ -200,10 +199,9 @@ Partial Public Class Form1
 
     Private Sub Button2_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Button2.Click
 
-        Dim studi As String
+        Dim datenVerzeichnis As String
         Dim DirList As String() = Datei.GetZusiDataDirs()
-        Dim ExeList As String() = Datei.GetZusiExeDirs()
-        studi = DirList(0)
+        datenVerzeichnis = DirList(0)
         Dim sl As New StellwerksListe
         Dim fssl As String = Datei.TryFindFirstExistingFile(DirList, "/StellwerkList.xml")
         If File.Exists(fssl) Then
@@ -229,7 +227,7 @@ Partial Public Class Form1
         Next
 
 
-        Dim st As New System.Xml.XmlTextWriter(studi + "/StellwerkList.xml", System.Text.Encoding.UTF8)
+        Dim st As New System.Xml.XmlTextWriter(datenVerzeichnis + "/StellwerkList.xml", System.Text.Encoding.UTF8)
         st.Formatting = System.Xml.Formatting.Indented
         st.Indentation = 2
         Try
@@ -245,10 +243,9 @@ Partial Public Class Form1
 
 
     Private Sub Button3_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Button3.Click
-        Dim studi As String
+        Dim datenVerzeichnis As String
         Dim DirList As String() = Datei.GetZusiDataDirs()
-        Dim ExeList As String() = Datei.GetZusiExeDirs()
-        studi = DirList(0)
+        datenVerzeichnis = DirList(0)
         Dim sl As New StellwerksListe
         ' A list named StellwerkList-EleCalc.xml takes precedence; StellwerkList.xml is used only
         ' when it is absent.
@@ -275,11 +272,11 @@ Partial Public Class Form1
         End If
 
         For Each s As StellwerksListe.Stellwerk In sl.Stellwerke
-            For Each mod2 As StellwerksListe.Stellwerk.StellwerkVorhanden In s.Vorhanden
+            For Each vorkommen As StellwerksListe.Stellwerk.StellwerkVorhanden In s.Vorhanden
                 Dim z As Zusi
                 ' Each occurrence's module is read again, even when several occurrences refer to
                 ' the same module.
-                Using fs As Stream = File.OpenRead(Datei.TryFindFirstExistingFile(DirList, "/" + mod2.Modul))
+                Using fs As Stream = File.OpenRead(Datei.TryFindFirstExistingFile(DirList, "/" + vorkommen.Modul))
                     Try
                         z = Zusi.Deserialize(fs)
                     Finally
@@ -300,7 +297,7 @@ Partial Public Class Form1
                                     For Each si As Strecke.Signal In se.BlueDirectionInfo.Signale
                                         ' Matches on the name recorded for the occurrence, which
                                         ' can differ from the box's actual name.
-                                        If si.Stellwerk = mod2.Name Then
+                                        If si.Stellwerk = vorkommen.Name Then
                                             el.Add(se.Nummer.ToString)
                                         End If
                                     Next
@@ -310,7 +307,7 @@ Partial Public Class Form1
                             If se.GreenDirectionInfo IsNot Nothing Then
                                 If se.GreenDirectionInfo.Signale IsNot Nothing Then
                                     For Each si As Strecke.Signal In se.GreenDirectionInfo.Signale
-                                        If si.Stellwerk = mod2.Name Then
+                                        If si.Stellwerk = vorkommen.Name Then
                                             el.Add(se.Nummer.ToString)
                                         End If
                                     Next
@@ -321,8 +318,8 @@ Partial Public Class Form1
                     End If
                 Next
                 Dim l As New List(Of System.Xml.XmlAttribute)
-                If mod2.attrs IsNot Nothing Then
-                    l = New List(Of System.Xml.XmlAttribute)(mod2.attrs)
+                If vorkommen.attrs IsNot Nothing Then
+                    l = New List(Of System.Xml.XmlAttribute)(vorkommen.attrs)
                 End If
                 ' The document serves only to create the attribute; it is not saved.
                 Dim doc As New Xml.XmlDocument
@@ -331,12 +328,12 @@ Partial Public Class Form1
                 l.Add(xat)
                 ' The new Elemente attribute is appended after any attributes the occurrence
                 ' already had.
-                mod2.attrs = l.ToArray
+                vorkommen.attrs = l.ToArray
             Next
         Next
 
         ' Written to a separate file, so neither input list is overwritten.
-        Dim st As New System.Xml.XmlTextWriter(studi + "/StellwerkList-MitEle.xml", System.Text.Encoding.UTF8)
+        Dim st As New System.Xml.XmlTextWriter(datenVerzeichnis + "/StellwerkList-MitEle.xml", System.Text.Encoding.UTF8)
         st.Formatting = System.Xml.Formatting.Indented
         st.Indentation = 2
         Try

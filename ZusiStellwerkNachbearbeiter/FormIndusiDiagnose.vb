@@ -44,7 +44,6 @@ Public Class FormIndusiDiagnose
         If txt2000.Text = "test" Then Me.doTest() : Return
 
         Dim zusiDir() As String = Datei.GetZusiDataDirs
-        Dim zusiExeDir() As String = Datei.GetZusiExeDirs
         ' zusiDir(0) is used as the output directory, so at least one data directory must be
         ' returned.
         Dim outputDir As String = zusiDir(0)
@@ -69,12 +68,11 @@ Public Class FormIndusiDiagnose
             End Try
 
             Dim bookmarkList As New List(Of String)
-            Dim todolist As New List(Of String)
             Dim CountSignalneIndusiohneMagnet As Integer = 0, CountSignaleIndusiMitMagnet = 0, CountSignaleIndusiMitErsatzMagnet = 0
 
-            For Each stwZusi235 In stwD.Strecken
+            For Each stwStrecke In stwD.Strecken
                 Dim signallist As New List(Of KeyValuePair(Of Integer, Strecke.Signal))
-                For Each element As Strecke.Element In stwZusi235.Streckenelemente
+                For Each element As Strecke.Element In stwStrecke.Streckenelemente
                     If element.BlueDirectionInfo IsNot Nothing AndAlso element.BlueDirectionInfo.Signale IsNot Nothing AndAlso element.BlueDirectionInfo.Signale.Length > 0 Then
                         For Each s As Strecke.Signal In element.BlueDirectionInfo.Signale
                             ' The element number is kept so the report can show it after "@".
@@ -167,17 +165,17 @@ Public Class FormIndusiDiagnose
 
                         ' Rows of the Ersatzsignale are checked with the same lamp positions as
                         ' the main signal.
-                        Dim allMatixSets As New List(Of Strecke.Signal.Matrix)(sig.Matrixzellen)
+                        Dim alleMatrixzeilen As New List(Of Strecke.Signal.Matrix)(sig.Matrixzellen)
                         If sig.Ersatzsignale IsNot Nothing Then
                             For Each es As Strecke.Signal.Ersatzsignal In sig.Ersatzsignale
-                                allMatixSets.AddRange(es.Matrixzellen)
+                                alleMatrixzeilen.AddRange(es.Matrixzellen)
                             Next
                         End If
 
                         Dim fehler2000 As Boolean = False
                         Dim fehler1000 As Boolean = False
 
-                        For Each m As Strecke.Signal.Matrix In allMatixSets
+                        For Each m As Strecke.Signal.Matrix In alleMatrixzeilen
                             Dim Follow2000False As Boolean = False
                             For Each ientry In Pos2000entries
                                 ' A row shows the lamp only if its Signalbild reaches that
@@ -190,17 +188,17 @@ Public Class FormIndusiDiagnose
                                 Follow1000False = Follow1000False OrElse (m.Signalbild IsNot Nothing AndAlso m.Signalbild.Length > ientry AndAlso m.Signalbild(ientry))
                             Next
 
-                            Dim laenge As New List(Of Integer)
+                            Dim ereignisNummern As New List(Of Integer)
                             If m.Ereignisse IsNot Nothing Then
                                 For Each _e In m.Ereignisse
-                                    laenge.Add(_e.Er)
+                                    ereignisNummern.Add(_e.Er)
                                 Next
                             End If
 
                             ' The 2000 rule needs an event of exactly 2000. The 1000 rule below
                             ' accepts 2000, 1000 or 500.
-                            Dim fehlerIndusi2000 As Boolean = Follow2000False And Not laenge.Contains(2000)
-                            Dim fehlerIndusi1000 As Boolean = Follow1000False And Not (laenge.Contains(2000) Or laenge.Contains(1000) Or laenge.Contains(500))
+                            Dim fehlerIndusi2000 As Boolean = Follow2000False And Not ereignisNummern.Contains(2000)
+                            Dim fehlerIndusi1000 As Boolean = Follow1000False And Not (ereignisNummern.Contains(2000) Or ereignisNummern.Contains(1000) Or ereignisNummern.Contains(500))
 
                             ' Sticky OR: once any row of the signal is faulty, the flag stays set
                             ' for the whole signal.
@@ -284,7 +282,6 @@ Public Class FormIndusiDiagnose
             End Try
 
             Dim bookmarkList As New List(Of String)
-            Dim todolist As New List(Of String)
             Dim CountSignalneIndusiohneMagnet As Integer = 0, CountSignaleIndusiMitMagnet As Integer = 0, CountSignaleIndusiMitErsatzMagnet As Integer = 0
 
             For Each streckeD In zusiD.Strecken
