@@ -485,8 +485,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
             if (System.IO.File.Exists("Zuggattungsnummern.csv")) Buchfahrplan.ZuggattungsnummernDefault = Buchfahrplan.LoadZuggattungsnummern("Zuggattungsnummern.csv");
             TranslationStartCapture();
             if (System.IO.File.Exists("Translation_English.txt")) TranslationLoadFile("Translation_English.txt");
-            BuchfahrplanLayoutEngine www = new BuchfahrplanLayoutEngine(true, 96);
-            XmlSerializer s5 = new XmlSerializer(typeof(Buchfahrplan));
+            BuchfahrplanLayoutEngine layoutEngine = new BuchfahrplanLayoutEngine(true, 96);
 
             string[] contentPayloadA = new string[] {
                 @"<Buchfahrplan Gattung=""KT"" Nummer=""50375"" Zuglauf=""Maschen Rbf Mswf - Kassel Waldau Industriegleis"" BR=""185"" Masse=""554600"" spMax=""27.7778"" Bremsh=""0.9737"" Laenge=""324.08"" kmStart=""91.621"" BremsstellungZug=""2""/>",
@@ -502,18 +501,17 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
             };
             // The list is emptied, so the repair run below does nothing.
             srcPaths = new string[0];
-            for (int basePath = 0; basePath < srcPaths.Length; basePath++) {
-                string src = srcPaths[basePath];
-                string outt = outPaths[basePath];
+            for (int i = 0; i < srcPaths.Length; i++) {
+                string src = srcPaths[i];
+                string outt = outPaths[i];
                 if (System.IO.File.Exists(src) && System.IO.File.Exists(outt)) {
                     System.Console.WriteLine("Analyse Mod");
                     using (var source = System.IO.File.OpenRead(src)) {
                         string rememberTempPath = src.Replace(@"R:\Program Files (x86)\Zusi\3BestandOffiziell\", "");
-                        bool tempExisted = System.IO.File.Exists("BuchfplTempResults\\TTMod" + rememberTempPath);
                         Zusi z1 = Zusi.Deserialize(source);
                         System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName("BuchfplTempResults\\TTMod" + rememberTempPath));
                         if (!System.IO.File.Exists("BuchfplTempResults\\TTMod" + rememberTempPath + ".before.xml")) System.IO.File.Copy(src, "BuchfplTempResults\\TTMod" + rememberTempPath + ".before.xml");
-                        System.Drawing.Bitmap bmp = www.CreateBitmap(z1.Buchfahrplaene[0].ToFullContentDebugString(true), false);
+                        System.Drawing.Bitmap bmp = layoutEngine.CreateBitmap(z1.Buchfahrplaene[0].ToFullContentDebugString(true), false);
                         bmp.Save("BuchfplTempResults\\TTMod" + rememberTempPath + ".before.png");
                         if (!string.IsNullOrEmpty(outt))
                         {
@@ -546,7 +544,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
                         List<string> outs = new List<string>();
                         foreach (Buchfahrplan b in z1.Buchfahrplaene) { outs.Add(b.ToFullContentDebugString(true)); }
                         System.IO.File.WriteAllText("BuchfplTempResults\\TTMod" + rememberTempPath + ".after.csv", string.Join(Environment.NewLine, outs.ToArray()), Encoding.UTF8);
-                        System.Drawing.Bitmap bmp2 = www.CreateBitmap(string.Join(Environment.NewLine, outs.ToArray()), false);
+                        System.Drawing.Bitmap bmp2 = layoutEngine.CreateBitmap(string.Join(Environment.NewLine, outs.ToArray()), false);
                         bmp2.Save("BuchfplTempResults\\TTMod" + rememberTempPath + ".after.png");
                     }
                     System.Console.WriteLine("Analyse End");
@@ -577,7 +575,6 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
             foreach (string src in contentPayloadA) {
                 using (var source = System.IO.File.OpenRead(src)) {
                     string rememberTempPath = src.Replace(@"R:\Program Files (x86)\Zusi\3BestandOffiziell\", "").Replace(@"C:\Program Files (x86)\Zusi\3BestandOffiziell\", "");
-                    bool tempExisted = System.IO.File.Exists("BuchfplTempResults\\" + rememberTempPath);
                     Zusi z2 = Zusi.Deserialize(source);
                     foreach (Buchfahrplan b in z2.Buchfahrplaene) {
                         Buchfahrplan other = null;
@@ -603,8 +600,8 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
                         string st2006 = b.ToFullContentDE2006String(true);
                         System.IO.File.WriteAllText("BuchfplTempResults\\" + rememberTempPath + ".2006.csv", st2006, Encoding.UTF8);
                         int[] sizeOut;
-                        Size sizeOut2 = www.CalcSize(st2006, false, out sizeOut);
-                        System.Drawing.Bitmap bmp2 = www.CreateBitmap(st2006, false, sizeOut2, sizeOut);
+                        Size sizeOut2 = layoutEngine.CalcSize(st2006, false, out sizeOut);
+                        System.Drawing.Bitmap bmp2 = layoutEngine.CreateBitmap(st2006, false, sizeOut2, sizeOut);
                         bmp2.Save("BuchfplTempResults\\" + rememberTempPath + ".2006.png");
                         bmp2.Dispose();
                     }
@@ -1758,10 +1755,10 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
 			int pos1 = 0;
 			int pos2 = 0;
 			Zug.FahrplanEintrag zPrev = null;
-			List<string> zugfoo = new List<string>();
+			List<string> zeilenNamen = new List<string>();
 			foreach (FplZeile z2 in Zeilen) {
 				if (z2.FplName == null) continue;
-				zugfoo.Add(z2.FplName.FplNameText);
+				zeilenNamen.Add(z2.FplName.FplNameText);
 			}
 			while (true) {
 				if (pos1 >= Zeilen.Length) return;
@@ -1804,7 +1801,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
 				}
 				// A stop whose name is in no row is skipped with a warning, so one unknown station
 				// does not block the rest.
-				if (!zugfoo.Contains(zc.Betrst) && pos2 < zg.Eintraege.Length) {
+				if (!zeilenNamen.Contains(zc.Betrst) && pos2 < zg.Eintraege.Length) {
 					if (errorMessages != null) errorMessages.Add(string.Format("ResetTimes: Warning: Btrst not found: Jumped over {0}", zc.Betrst));
 					pos2++;
 					continue;

@@ -1417,7 +1417,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
             var currRepeats = new List<string>();
             var allLines = content.Split(new string[] { Environment.NewLine }, StringSplitOptions.None);
 
-            var mtClealRow = new List<string>();
+            var pageRows = new List<string>();
             var currTtRows = new List<string>();
 
             var counter = 0;
@@ -1534,20 +1534,20 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
 
                     // Never wraps before the first counted row of a page, or while the pending
                     // page is empty. This stops a single oversized row from producing empty pages.
-                    if (counter > 0 && mustWrapBefore(currTtRows) && mtClealRow.Count > 0)
+                    if (counter > 0 && mustWrapBefore(currTtRows) && pageRows.Count > 0)
                     {
                         //Finish.
-                        addTimetable(String.Join(Environment.NewLine, mtClealRow.ToArray()));
+                        addTimetable(String.Join(Environment.NewLine, pageRows.ToArray()));
                         // The page is closed before the current line is added to it. The current
                         // line then opens the next page, after the repeats.
-                        mtClealRow.Clear();
+                        pageRows.Clear();
                         currTtRows.Clear();
 
                         counter = 0;
 
-                        mtClealRow.AddRange(currRepeats);
+                        pageRows.AddRange(currRepeats);
                         // Only with styles on and no spaceline support are invisible repeats left
-                        // out of the counted rows. They still go into mtClealRow so their width
+                        // out of the counted rows. They still go into pageRows so their width
                         // effects carry over to the new page.
                         if (delegateSupportsSpacelines || noStyle) currTtRows.AddRange(currRepeats);
                         else
@@ -1555,15 +1555,15 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
                             foreach (var l in currRepeats)
                             {
                                 var spl2 = l.Split(new string[] { "\t" }, StringSplitOptions.None);
-                                var sasty = spl2[spl2.Length - 1];
-                                var stys = new List<string>(sasty.Split(new string[] { "|", "!", "." }, StringSplitOptions.None));
+                                var repeatStyle = spl2[spl2.Length - 1];
+                                var stys = new List<string>(repeatStyle.Split(new string[] { "|", "!", "." }, StringSplitOptions.None));
                                 var stysl = new List<string>(stys[0].Split(new string[] { "," }, StringSplitOptions.None));
                                 stys.RemoveAt(0);
 
                                 if (!stysl.Contains("invisible")) currTtRows.Add(l);
                             }
                         }
-                        wrCounter = mtClealRow.Count;
+                        wrCounter = pageRows.Count;
                         rCounter = currTtRows.Count;
 
                         currTtRows.Insert(rCounter, line); rCounter++;
@@ -1644,7 +1644,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
                                 }
                             }
                             newline.Add(string.Join("", further.ToArray()));
-                            mtClealRow.Add(string.Join("\t", newline.ToArray()));
+                            pageRows.Add(string.Join("\t", newline.ToArray()));
 
                             currTtRows.Insert(rCounter, string.Join("\t", newline.ToArray()));
                             wrCounter++;
@@ -1661,8 +1661,8 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
 
                 // Every row goes into the output page, including invisible ones. Only the wrap
                 // counting above skips them.
-                mtClealRow.Insert(wrCounter, line); wrCounter++;
-                mtClealRow.AddRange(footnotes);
+                pageRows.Insert(wrCounter, line); wrCounter++;
+                pageRows.AddRange(footnotes);
 
                 counter++;
                 // The clear is checked before the add, so a row tagged with both clear and repeat
@@ -1670,22 +1670,22 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
                 if (los.Contains("multipage-repeat-clear")) currRepeats.Clear();
                 if (los.Contains("multipage-repeat"))
                 {
-                    var lox = new List<string>(los);
+                    var repeatTags = new List<string>(los);
                     // multipage-visible and multipage-do-width-calculation change only the copy
                     // that is repeated, not the original row.
-                    if (los.Contains("multipage-visible")) lox.Remove("invisible");
-                    if (los.Contains("multipage-do-width-calculation")) lox.Remove("no-width-calculation");
+                    if (los.Contains("multipage-visible")) repeatTags.Remove("invisible");
+                    if (los.Contains("multipage-do-width-calculation")) repeatTags.Remove("no-width-calculation");
 
 
                     // Swaps the line-style prefix for the edited tag list and keeps the rest of
                     // the style, cell styles and borders, unchanged.
-                    string sasty = string.Join(",", lox.ToArray()) + sty.Remove(0, lineStyle.Length);
+                    string repeatStyle = string.Join(",", repeatTags.ToArray()) + sty.Remove(0, lineStyle.Length);
 
                     var spl2 = new List<string>(line.Split(new string[] { "\t" }, StringSplitOptions.None));
                     if (!noStyle)
                     {
                         spl2.RemoveAt(spl2.Count - 1);
-                        spl2.Add(sasty);
+                        spl2.Add(repeatStyle);
                     }
 
                     currRepeats.Add(string.Join("\t", spl2.ToArray()));
@@ -1693,7 +1693,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
             }
 
             // The last page is emitted only if it holds at least one row after the last wrap.
-            if (counter > 0) addTimetable(String.Join(Environment.NewLine, mtClealRow.ToArray()));
+            if (counter > 0) addTimetable(String.Join(Environment.NewLine, pageRows.ToArray()));
         }
     }
 }

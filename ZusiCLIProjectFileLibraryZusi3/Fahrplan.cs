@@ -182,7 +182,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
 
             Int32 countManual = 0;
             // Automatic registers start their global numbering at 5001.
-            Int32 countAuto = 0 + 5001;
+            Int32 countAuto = Strecke.MinAutomatikRegister + 1;
 
             foreach (Fahrplan.Streckendateieintrag str in Streckendateien)
             {
@@ -203,7 +203,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
                     {
                         Int32 globalRegId = pair.Key;
                         // The value 5000 itself goes to the automatic branch.
-                        if (globalRegId < 5000)
+                        if (globalRegId < Strecke.MinAutomatikRegister)
                         {
                             // This shifts the route's smallest manual register onto the next free
                             // global number. For example, if route A uses 3..7, they become 0..4

@@ -1261,21 +1261,21 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
                 styleStr2.Insert(1, "|");
                 styleStr2.Insert(0, settings.Show123Highleiting ? "!" : "|");
 
-                var s222 = String.Join("", styleStr2.ToArray());
+                var newStyle = String.Join("", styleStr2.ToArray());
 
                 // A trailing '.' on the existing style means the next part replaces it. A leading
                 // '.' on the new part joins without a separator. Otherwise the boundary character
                 // shared by both parts appears only once.
                 if (style.Length == 0)
-                    style = s222;
+                    style = newStyle;
                 else if (style[style.Length - 1] == '.')
-                    style = style.Remove(style.Length - 1) + s222;
-                else if (s222[0] == '.')
-                    style = style + s222.Remove(0, 1);
+                    style = style.Remove(style.Length - 1) + newStyle;
+                else if (newStyle[0] == '.')
+                    style = style + newStyle.Remove(0, 1);
                 else if ((style[style.Length - 1] == '|'))
-                    style = style.Remove(style.Length - 1) + s222;
+                    style = style.Remove(style.Length - 1) + newStyle;
                 else
-                    style = style + s222.Remove(0, 1);
+                    style = style + newStyle.Remove(0, 1);
             }
 
             if (settings.ShowStyleInformation)
@@ -1331,10 +1331,10 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
                 kopfMachen = "1)";
             else
             {
-                var cifs = trB("Kopf machen");
-                if (!fussnoten.Contains(cifs))
-                    fussnoten.Add(cifs);
-                int lineBreakIndex = fussnoten.IndexOf(cifs) + 1;
+                var kopfMachenFussnote = trB("Kopf machen");
+                if (!fussnoten.Contains(kopfMachenFussnote))
+                    fussnoten.Add(kopfMachenFussnote);
+                int lineBreakIndex = fussnoten.IndexOf(kopfMachenFussnote) + 1;
                 // Footnote numbers are 1-based and shown in superscript digits. For example, index
                 // 11 gives "¹¹)". The same footnote text always gets the same number, because it
                 // is added to the list only once.
@@ -1376,17 +1376,17 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
 
             // With Use6, the stop mark and the footnote mark move to their own column instead of
             // sitting in front of the arrival time.
-            var i4ollis = settings.Use6 ? "" : betriebshalt;
+            var betriebshaltPrefix = settings.Use6 ? "" : betriebshalt;
             if (this.FplAnk != null && this.FplAnk.FplEintrag == EntryAnk.EnumFplEintrag.Hilfseintrag)
                 fplLine.Add("");
             else if (hasGgl && !settings.UseDebugGgl)
                 fplLine.Add("");
             else if (this.FplAnk != null && !settings.ShowSeconds)
-                fplLine.Add(i4ollis + this.FplAnk.Ank.ToString(ankTimeFormat) + (settings.Use6 ? "" : kopfMachen));
+                fplLine.Add(betriebshaltPrefix + this.FplAnk.Ank.ToString(ankTimeFormat) + (settings.Use6 ? "" : kopfMachen));
             else if (this.FplAnk != null && settings.ShowTimeFraction)
-                fplLine.Add(i4ollis + this.FplAnk.Ank.ToString(ankTimeFormat) + (this.FplAnk.Ank.Second / 6).ToString("0") + (settings.Use6 ? "" : kopfMachen));
+                fplLine.Add(betriebshaltPrefix + this.FplAnk.Ank.ToString(ankTimeFormat) + (this.FplAnk.Ank.Second / 6).ToString("0") + (settings.Use6 ? "" : kopfMachen));
             else if (this.FplAnk != null)
-                fplLine.Add(i4ollis + this.FplAnk.Ank.ToString(ankTimeFormat).Remove(ankTimeFormat.Length - 1) + (settings.Use6 ? "" : kopfMachen));
+                fplLine.Add(betriebshaltPrefix + this.FplAnk.Ank.ToString(ankTimeFormat).Remove(ankTimeFormat.Length - 1) + (settings.Use6 ? "" : kopfMachen));
             else
                 fplLine.Add("");
 
@@ -1446,10 +1446,10 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
             string line = "";
             string style = "";
 
-            var booleaner = false;
+            var kmsprungOrGglSigCollision = false;
             // The non-time part must come first: it starts the line and the style, and the time
             // part appends to both.
-            NoTimePartToString(ref line, ref style, settings, previousEntry, previousEntryGgl, previous2Entry, previous2EntryGgl, gglEntry, saegeOrNull, speedLimits, speedLimitsG, speedLimitsGNT, speedLimitsGGNT, speedLimitIndexBefore, out booleaner, rechtsEntry, fussnoten);
+            NoTimePartToString(ref line, ref style, settings, previousEntry, previousEntryGgl, previous2Entry, previous2EntryGgl, gglEntry, saegeOrNull, speedLimits, speedLimitsG, speedLimitsGNT, speedLimitsGGNT, speedLimitIndexBefore, out kmsprungOrGglSigCollision, rechtsEntry, fussnoten);
             TimePartToString(ref line, ref style, settings, previousEntry, gglEntry, ref current4Hour, ref current5Hour, fussnoten);
 
             if (!settings.ShowStyleInformation)

@@ -16,7 +16,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
     public class Strecke
     {
         /// <summary>
-        /// Regsiter ab diesem Wert werden automatisch zugewiesen
+        /// Register ab diesem Wert werden automatisch zugewiesen
         /// </summary>
         public const int MinAutomatikRegister = 5000;
 

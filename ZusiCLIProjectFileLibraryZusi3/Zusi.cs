@@ -85,7 +85,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
             /// Set once the held attribute has been dropped, so the matching WriteEndAttribute must
             /// be swallowed too.
             /// </summary>
-            private Boolean waitWSA2 = false;
+            private Boolean droppedWSA = false;
 
             public XmlWriterReplaceTrueFalse(XmlWriter base_)
             {
@@ -143,10 +143,10 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
             {
                 // For a dropped attribute, the base writer never saw a start, so writing an end
                 // here would leave the base writer in an invalid state.
-                if (waitWSA2)
+                if (droppedWSA)
                 {
                     waitWSA = false;
-                    waitWSA2 = false;
+                    droppedWSA = false;
                 }
                 else
                     this.Base.WriteEndAttribute();
@@ -198,7 +198,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
                     this.wsaL = localName;
                     this.wsaN = ns;
                     this.waitWSA = true;
-                    this.waitWSA2 = false;
+                    this.droppedWSA = false;
                 }
                 else
                     this.Base.WriteStartAttribute(prefix, localName, ns);
@@ -247,7 +247,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
                 else if (waitWSA)
                 {
                     // A dropped value writes nothing. WriteEndAttribute then clears both flags.
-                    waitWSA2 = true;
+                    droppedWSA = true;
                     return;
                 }
 
@@ -275,7 +275,7 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
 
         private Fuehrerstand[] fuehrerstaende;
 
-        private Buchfahrplan[] buchfahrplaenField;
+        private Buchfahrplan[] buchfahrplaene;
 
         private Zug[] zuege;
 
@@ -359,11 +359,11 @@ namespace ZusiCLIProject.FileLibrary.Zusi3
         {
             get
             {
-                return this.buchfahrplaenField;
+                return this.buchfahrplaene;
             }
             set
             {
-                this.buchfahrplaenField = value;
+                this.buchfahrplaene = value;
             }
         }
 
