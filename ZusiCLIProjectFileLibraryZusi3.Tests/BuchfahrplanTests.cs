@@ -7,7 +7,7 @@ using Xunit;
 namespace ZusiCLIProject.FileLibrary.Zusi3.Tests
 {
     /// <summary>
-    /// L7 writing a working timetable as text, L8 editing it.
+    /// Writing a working timetable as text, and editing it.
     /// </summary>
     public class BuchfahrplanTests
     {

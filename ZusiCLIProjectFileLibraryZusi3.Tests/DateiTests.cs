@@ -7,7 +7,7 @@ using Xunit;
 namespace ZusiCLIProject.FileLibrary.Zusi3.Tests
 {
     /// <summary>
-    /// L2: finding the installation and linked files.
+    /// Finding the installation and linked files.
     /// </summary>
     public class DateiTests
     {

@@ -7,7 +7,7 @@ using Xunit;
 namespace ZusiCLIProject.FileLibrary.Zusi3.Tests
 {
     /// <summary>
-    /// L9 drawing a working timetable, L10 the batch renderer Buchfahrplan.Main.
+    /// Drawing a working timetable, and the batch renderer Buchfahrplan.Main.
     /// </summary>
     public class LayoutTests
     {

@@ -6,8 +6,8 @@ using Xunit;
 namespace ZusiCLIProject.FileLibrary.Zusi3.Tests
 {
     /// <summary>
-    /// L3 registers of a timetable, L4 elements and references, L5 signal animations and pictures,
-    /// L6 UTM positions.
+    /// Registers of a timetable, elements and references, signal animations and pictures, UTM
+    /// positions.
     /// </summary>
     public class StreckeTests
     {

@@ -9,7 +9,7 @@ using Xunit;
 namespace ZusiCLIProject.FileLibrary.Zusi3.Tests
 {
     /// <summary>
-    /// L1: reading and writing the simulator's XML files.
+    /// Reading and writing the simulator's XML files.
     /// </summary>
     public class ZusiTests
     {

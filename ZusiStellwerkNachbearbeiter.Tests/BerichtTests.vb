@@ -1,7 +1,7 @@
 Imports System.Reflection
 Imports ZusiCLIProject.FileLibrary.Zusi3
 
-''' <summary>Jobs P7 (JavaScript Zugfolgestellen) and P8 (Zweifel an Signalbeschriftungen) and the rules they rest on.</summary>
+''' <summary>JavaScript Zugfolgestellen and Zweifel an Signalbeschriftungen, and the rules they rest on.</summary>
 Public Class BerichtTests
     Private ReadOnly inst As New Installation()
 

@@ -1,6 +1,6 @@
 Imports System.IO
 
-''' <summary>Job P6, Ersatzsignale anpassen (Button4), on two modules and small signal models.</summary>
+''' <summary>Ersatzsignale anpassen (Button4) on two modules and small signal models.</summary>
 Public Class ErsatzsignalTests
     Private ReadOnly inst As New Installation()
     Private ReadOnly aufrufe As String

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Reflection
 
-''' <summary>Jobs P1, P2, P4 and P5 on two small route modules.</summary>
+''' <summary>Stellwerke sammeln (all or picked modules), Stw-Positionen and Streckenelemente sammeln on two small route modules.</summary>
 Public Class SammelTests
     Private ReadOnly inst As New Installation()
 

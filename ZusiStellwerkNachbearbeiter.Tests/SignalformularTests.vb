@@ -1,6 +1,6 @@
 Imports System.IO
 
-''' <summary>Jobs P9 (FormConditionalSigReplace) and P10 (FormIndusiDiagnose) on modules the tests write.</summary>
+''' <summary>FormConditionalSigReplace and FormIndusiDiagnose on modules the tests write.</summary>
 Public Class SignalformularTests
     Implements IDisposable
 
@@ -24,7 +24,7 @@ Public Class SignalformularTests
         Return f
     End Function
 
-    ' --- P9 ---
+    ' --- FormConditionalSigReplace ---
 
     Private Const Vsig As String = "Signals\Vsig.lod.ls3", Zusatz As String = "Signals\Zusatz.lod.ls3", Mast As String = "Signals\Mast.ls3", Kennlicht As String = "Signals\Kennlicht.ls3"
 
@@ -108,7 +108,7 @@ Public Class SignalformularTests
         Assert.False(File.Exists(Path.Combine(inst.Daten, "Routes/A_neu.st3")))
     End Sub
 
-    ' --- P10 ---
+    ' --- FormIndusiDiagnose ---
 
     Private Const Magnet As String = "Signals\Indusi\Magnet.ls3"
 
